@@ -1,0 +1,472 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Web.Http
+Imports SAPbobsCOM
+Imports BELROTEC.Mod_Main
+
+Namespace Controllers
+Partial Public Class GARROLIN_PostController
+    Inherits System.Web.Http.ApiController
+
+    ' Define Connection Parameters
+
+    <Route("Api/Post_ARInvoice")>
+    <HttpPost>
+    Public Function Post_ARInvoice(InvoiceDetails As GARROLIN_MODEL_ARINVOICE_HEADER) As HttpResponseMessage
+        Dim G_DI_Company As SAPbobsCOM.Company = Nothing
+        Try
+
+
+            If Not (Mod_Main.Authenticate(Request, CardCode, UserId, Entity, dtError)) Then
+                Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+            End If
+
+
+            Connection.ConnectSAP(G_DI_Company, Entity)
+
+            If Not G_DI_Company.InTransaction Then
+                G_DI_Company.StartTransaction()
+            End If
+
+            If Convert.ToInt16(xssProtection(InvoiceDetails.DocumentSeries)) > 0 Then
+                Dim DocDate As String = xssProtection(InvoiceDetails.DocumentDate)
+                Dim DeliveryDate As String = xssProtection(InvoiceDetails.DeliveryDate)
+                Dim val As SAPbobsCOM.Documents =
+                            G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
+                val.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
+                val.CardCode = xssProtection(InvoiceDetails.CardCode)
+                If xssProtection(InvoiceDetails.SalesExecutive) <> "" Then
+                    val.SalesPersonCode = xssProtection(InvoiceDetails.SalesExecutive)
+                End If
+
+                val.BPL_IDAssignedToInvoice = xssProtection(InvoiceDetails.Branch)
+                val.Series = Convert.ToInt16(xssProtection(InvoiceDetails.DocumentSeries))
+                val.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                val.NumAtCard = xssProtection(InvoiceDetails.ReferenceNo)
+                val.DocDueDate = New Date(Mid(DeliveryDate, 1, 4), Mid(DeliveryDate, 5, 2), Mid(DeliveryDate, 7, 2))
+                val.DocCurrency = xssProtection(InvoiceDetails.Currency)
+                If xssProtection(InvoiceDetails.ContactPerson) <> "" Then
+                    val.ContactPersonCode = xssProtection(InvoiceDetails.ContactPerson)
+                End If
+                If xssProtection(InvoiceDetails.PaymentTerm) <> "" Then
+                    val.GroupNumber = xssProtection(InvoiceDetails.PaymentTerm)
+                End If
+                val.ShipToCode = xssProtection(InvoiceDetails.ShipToAddress)
+                val.PayToCode = xssProtection(InvoiceDetails.BillToAddress)
+                If xssProtection(InvoiceDetails.ShippingType) <> "" Then
+                    val.TransportationCode = xssProtection(InvoiceDetails.ShippingType)
+                End If
+                val.Comments = xssProtection(InvoiceDetails.Remarks)
+
+                Dim TotalValue As Double = 0
+                Dim cnt As Integer = 0
+                Dim dts As Data.DataTable = New DataTable
+                For Each Item As GARROLIN_MODEL_ARINVOICE_ITEMS In InvoiceDetails.Items
+
+
+                    Dim sqlCmd As New SqlClient.SqlCommand("GARROLIN_SP_Get_BatchDetailsFromTempTable")
+                    sqlCmd.CommandType = CommandType.StoredProcedure
+                    sqlCmd.Parameters.AddWithValue("@RefId", xssProtection(InvoiceDetails.RefId))
+                    sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(Item.DocEntry))
+                    sqlCmd.Parameters.AddWithValue("@LineNum", xssProtection(Item.LineNum))
+                    sqlCmd.Parameters.AddWithValue("@ItemCode", xssProtection(Item.ItemCode))
+                    dts = Process_API(sqlCmd, Entity)
+                    val.Lines.ItemCode = xssProtection(Item.ItemCode)
+                    val.Lines.WarehouseCode = xssProtection(Item.Warehouse)
+                    val.Lines.Quantity = xssProtection(Item.Quantity)
+                    val.Lines.TaxCode = xssProtection(Item.TaxCode)
+                    val.Lines.TaxTotal = xssProtection(Item.TaxAmount)
+                    val.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
+                    val.Lines.LineTotal = xssProtection(Item.Amount)
+                    val.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(Item.Scheme)
+                    TotalValue += val.Lines.Quantity + val.Lines.TaxTotal
+                    cnt = 0
+                    Do While dts.Rows.Count > cnt
+                        val.Lines.BatchNumbers.BatchNumber = dts.Rows(cnt)("BatchNo")
+                        val.Lines.BatchNumbers.Quantity = dts.Rows(cnt)("Quantity")
+                        val.Lines.BatchNumbers.Add()
+                        cnt = cnt + 1
+                    Loop
+                    val.Lines.Add()
+                    sqlCmd.Dispose()
+
+
+                Next
+                'Attachment code
+                If InvoiceDetails.Attachments IsNot Nothing Then
+
+                    Dim isAttachmentPresent As Boolean = False
+                    Dim objAttachment As SAPbobsCOM.Attachments2 =
+                        G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
+                    For Each objAttach As GARROLIN_MODEL_ARINVOICE_ATCHMNTN In InvoiceDetails.Attachments
+                        isAttachmentPresent = True
+                        objAttachment.Lines.SetCurrentLine(objAttachment.Lines.Count - 1)
+                        objAttachment.Lines.SourcePath = xssProtection(objAttach.SourcePath)
+                        objAttachment.Lines.FileName = xssProtection(objAttach.FileName)
+                        objAttachment.Lines.FileExtension = xssProtection(objAttach.Extension)
+                        objAttachment.Lines.UserFields.Fields.Item("U_ATCHTYPE").Value = xssProtection(objAttach.AttachmentType)
+                        objAttachment.Lines.FreeText = xssProtection(objAttach.AttachmentRemarks)
+                        objAttachment.Lines.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                        objAttachment.Lines.Add()
+                    Next
+
+                    If isAttachmentPresent Then
+                        Dim ADRet As Integer = objAttachment.Add
+                        Dim DocEntry As String = ""
+                        If ADRet = 0 Then
+                            DocEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
+                        Else
+                            Dim attachErrMsg As String = G_DI_Company.GetLastErrorDescription
+                            G_DI_Company.GetLastError(ADRet, attachErrMsg)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            dtError = getErrorTable("-2222", attachErrMsg)
+                            Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                        End If
+                        If DocEntry <> "" Then
+                            val.AttachmentEntry = DocEntry
+                        End If
+                    End If
+                End If
+
+                'Get the down Payment Details and add to main Invoice as per
+
+                Dim sqlCmd1 As New SqlClient.SqlCommand("GARROLIN_SP_GET_DownPaymentDetails")
+                sqlCmd1.CommandType = CommandType.StoredProcedure
+                sqlCmd1.Parameters.AddWithValue("@Branch", xssProtection(InvoiceDetails.Branch))
+                sqlCmd1.Parameters.AddWithValue("@CustomerId", xssProtection(InvoiceDetails.CardCode))
+                Dim dt As DataTable = DBSQL.getValueFromSP(sqlCmd1, Entity)
+                Dim ind As Integer
+
+                If dt.Rows.Count > 0 Then
+                    Dim drawCnt = 0
+                    For ind = 0 To dt.Rows.Count - 1
+
+                        If Not (TotalValue > 0) Then
+                            Exit For
+                        End If
+                        With val.DownPaymentsToDraw
+                            .SetCurrentLine(drawCnt)
+                            .DocEntry = dt.Rows(drawCnt)("DocEntry")
+                            If CDbl(dt.Rows(drawCnt)("Balance")) >= TotalValue Then
+                                .AmountToDraw = TotalValue
+                                TotalValue -= TotalValue
+                            Else
+                                TotalValue -= CDbl(dt.Rows(drawCnt)("Balance"))
+                                .AmountToDraw = dt.Rows(drawCnt)("Balance")
+
+                            End If
+                            .Add()
+                            drawCnt += 1
+                        End With
+                    Next
+                End If
+                Dim RetCode = val.Add()
+
+                Dim ErrMsg As String = ""
+
+                If RetCode <> 0 Then
+                    Dim lastErrMsg As String = G_DI_Company.GetLastErrorDescription
+                    G_DI_Company.GetLastError(RetCode, lastErrMsg)
+                    ErrMsg = lastErrMsg
+
+                    If G_DI_Company.InTransaction Then
+                        G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    End If
+                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    G_DI_Company.Disconnect()
+                    dtError = getErrorTable("-2222", ErrMsg)
+                    Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                Else
+
+                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Dim DocType As String = G_DI_Company.GetNewObjectType().ToString().TrimEnd()
+                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+
+                    Dim deleteError As String = ""
+                    If Not DeleteItemDetails(InvoiceDetails.RefId, deleteError) Then
+                        dtError = getErrorTable("-2222", deleteError)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                    End If
+
+                    If G_DI_Company.InTransaction Then
+                        G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+                    End If
+
+                    sqlCmd1 = New SqlClient.SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
+                    sqlCmd1.CommandType = CommandType.StoredProcedure
+                    sqlCmd1.Parameters.AddWithValue("@ObjType", xssProtection(DocType))
+                    sqlCmd1.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
+                    dt = DBSQL.getValueFromSP(sqlCmd1, Entity)
+                    Dim docNumber As String = ""
+                    If dt.Rows.Count > 0 Then
+                        docNumber = dt.Rows(0)("DocNum")
+                    End If
+
+                    G_DI_Company.Disconnect()
+                    dtError = getErrorTable("-0000", "Your A/R Invoice No. " & docNumber & " successfully submitted.")
+                    Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+                End If
+
+            Else
+                G_DI_Company.Disconnect()
+                dtError = getErrorTable("-2222", "Series not found.")
+                Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+            End If
+        Catch ex As Exception
+            Try
+                G_DI_Company.Disconnect()
+            Catch ex1 As Exception
+
+            End Try
+            dtError = getErrorTable("-2222", ex.Message.ToString)
+            Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+        End Try
+    End Function
+
+
+    <Route("Api/Post_ARInvoiceWithIncomingPayment")>
+    <HttpPost>
+    Public Function Post_ARInvoiceWithIncomingPayment(InvoiceDetails As GARROLIN_MODEL_ARINVOICE_HEADER) As HttpResponseMessage
+        Dim G_DI_Company As SAPbobsCOM.Company = Nothing
+        Try
+
+            If Not (Mod_Main.Authenticate(Request, CardCode, UserId, Entity, dtError)) Then
+                Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+            End If
+
+            Connection.ConnectSAP(G_DI_Company, Entity)
+
+            Dim sqlCmd As New SqlClient.SqlCommand("GARROLIN_SP_GetSeriesDetails")
+            sqlCmd.CommandType = CommandType.StoredProcedure
+            sqlCmd.Parameters.AddWithValue("@CardCode", xssProtection(InvoiceDetails.CardCode))
+            sqlCmd.Parameters.AddWithValue("@ObjType", "13")
+            Dim dt As DataTable = DBSQL.getValueFromSP(sqlCmd, Entity)
+            If dt.Rows.Count > 0 Then
+                Dim DocDate As String = dt.Rows(0)("DocDate").ToString
+                Dim val As SAPbobsCOM.Documents =
+                        G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
+                val.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
+                val.CardCode = xssProtection(InvoiceDetails.CardCode)
+                val.SalesPersonCode = InvoiceDetails.SalesExecutive
+                val.BPL_IDAssignedToInvoice = InvoiceDetails.Branch
+                val.Series = Convert.ToInt16(dt.Rows(0)("Series").ToString)
+                val.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                val.DocDueDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                val.DocCurrency = InvoiceDetails.Currency
+                val.ContactPersonCode = InvoiceDetails.ContactPerson
+                val.GroupNumber = InvoiceDetails.PaymentTerm
+                val.ShipToCode = InvoiceDetails.ShipToAddress
+                val.PayToCode = InvoiceDetails.BillToAddress
+                val.TransportationCode = InvoiceDetails.ShippingType
+                val.Comments = InvoiceDetails.Remarks
+
+                For Each Item As GARROLIN_MODEL_ARINVOICE_ITEMS In InvoiceDetails.Items
+
+                    val.Lines.ItemCode = xssProtection(Item.ItemCode)
+                    val.Lines.WarehouseCode = xssProtection(Item.Warehouse)
+                    val.Lines.Quantity = xssProtection(Item.Quantity)
+                    val.Lines.TaxCode = xssProtection(Item.TaxCode)
+                    val.Lines.TaxTotal = xssProtection(Item.TaxAmount)
+                    val.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
+                    val.Lines.LineTotal = xssProtection(Item.Amount)
+                    val.Lines.UserFields.Fields.Item("U_Scheme").Value = xssProtection(Item.Scheme)
+                    val.Lines.Add()
+                Next
+
+                'Attachment code
+                If InvoiceDetails.Attachments IsNot Nothing Then
+
+                    Dim isAttachmentPresent As Boolean = False
+                    Dim objAttachment As SAPbobsCOM.Attachments2 =
+                        G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
+                    For Each objAttach As GARROLIN_MODEL_ARINVOICE_ATCHMNTN In InvoiceDetails.Attachments
+                        isAttachmentPresent = True
+                        objAttachment.Lines.SetCurrentLine(objAttachment.Lines.Count - 1)
+                        objAttachment.Lines.SourcePath = objAttach.SourcePath
+                        objAttachment.Lines.FileName = objAttach.FileName
+                        objAttachment.Lines.FileExtension = objAttach.Extension
+                        objAttachment.Lines.UserFields.Fields.Item("U_ATCHTYPE").Value = objAttach.AttachmentType
+                        objAttachment.Lines.FreeText = objAttach.AttachmentRemarks
+                        objAttachment.Lines.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                        objAttachment.Lines.Add()
+                    Next
+
+                    If isAttachmentPresent Then
+                        Dim ADRet As Integer = objAttachment.Add
+                        Dim DocEntry As String = ""
+                        If ADRet = 0 Then
+                            DocEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
+                        Else
+                            Dim attachErrMsg As String = G_DI_Company.GetLastErrorDescription
+                            G_DI_Company.GetLastError(ADRet, attachErrMsg)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            dtError = getErrorTable("-2222", attachErrMsg)
+                            Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                        End If
+                        If DocEntry <> "" Then
+                            val.AttachmentEntry = DocEntry
+                        End If
+                    End If
+                End If
+
+                If Not G_DI_Company.InTransaction Then
+                    G_DI_Company.StartTransaction()
+                End If
+
+                Dim RetCode = val.Add()
+
+                Dim ErrMsg As String = ""
+
+                If RetCode <> 0 Then
+                    Dim lastErrMsg As String = G_DI_Company.GetLastErrorDescription
+                    G_DI_Company.GetLastError(RetCode, lastErrMsg)
+                    ErrMsg = lastErrMsg
+
+                    If G_DI_Company.InTransaction Then
+                        G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    End If
+                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    G_DI_Company.Disconnect()
+                    dtError = getErrorTable("-2222", ErrMsg)
+                    Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                Else
+
+                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Dim DocType As String = G_DI_Company.GetNewObjectType().ToString().TrimEnd()
+                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+
+                    Dim deleteError As String = ""
+                    If Not Post_IncomingPayment(DocEntry, G_DI_Company, ErrMsg) Then
+                        dtError = getErrorTable("-2222", ErrMsg)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                    End If
+
+                    If Not DeleteItemDetails(InvoiceDetails.RefId, deleteError) Then
+                        dtError = getErrorTable("-2222", deleteError)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                    End If
+
+                    If G_DI_Company.InTransaction Then
+                        G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+                    End If
+
+                    sqlCmd = New SqlClient.SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
+                    sqlCmd.CommandType = CommandType.StoredProcedure
+                    sqlCmd.Parameters.AddWithValue("@ObjType", xssProtection(DocType))
+                    sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
+                    dt = DBSQL.getValueFromSP(sqlCmd, Entity)
+                    Dim docNumber As String = ""
+                    If dt.Rows.Count > 0 Then
+                        docNumber = dt.Rows(0)("DocNum")
+                    End If
+
+                    G_DI_Company.Disconnect()
+                    dtError = getErrorTable("-0000", "Your A/R Invoice No. " & docNumber & " successfully submitted.")
+                    Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+                End If
+
+            Else
+                G_DI_Company.Disconnect()
+                dtError = getErrorTable("-2222", "Series not found.")
+                Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+            End If
+
+
+        Catch ex As Exception
+            Try
+                G_DI_Company.Disconnect()
+            Catch ex1 As Exception
+
+            End Try
+            dtError = getErrorTable("-2222", ex.Message.ToString)
+            Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+
+        End Try
+
+    End Function
+
+    'Pick List Functions
+
+    Private Function Post_PickList(OrderDocEntry As Integer, ByRef G_DI_Company As SAPbobsCOM.Company, ByRef errorMessage As String) As Boolean
+
+        If Not Mod_Main.Authenticate(Request, CardCode, UserId, Entity, dtError) Then
+            Return False
+        End If
+
+        '* DI Items
+        Dim Sales_Order_DI_oDocuments As SAPbobsCOM.Documents = Nothing
+        Dim Sales_Order_DI_Document_Lines As SAPbobsCOM.Document_Lines = Nothing
+        Dim Pick_List_DI_oPickLists As SAPbobsCOM.PickLists = Nothing
+        Dim Pick_List_DI_Document_Lines As SAPbobsCOM.PickLists_Lines = Nothing
+
+        Dim DI_api_error_code As Long
+
+        Try
+            Sales_Order_DI_oDocuments = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oOrders)
+
+            '* Get existing Sales Order
+            If Sales_Order_DI_oDocuments.GetByKey(OrderDocEntry) Then
+
+                Sales_Order_DI_Document_Lines = Sales_Order_DI_oDocuments.Lines
+
+                Pick_List_DI_oPickLists = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPickLists)
+                Pick_List_DI_oPickLists.PickDate = Sales_Order_DI_oDocuments.DocDate
+                Pick_List_DI_oPickLists.Remarks = "DI: UserId " & UserId & ", Date " & Sales_Order_DI_oDocuments.DocDate.ToString("dd/MM/yyyy")
+
+                Pick_List_DI_Document_Lines = Pick_List_DI_oPickLists.Lines
+                For j = 0 To Sales_Order_DI_Document_Lines.Count - 1
+
+                    If j > 0 Then
+                        Pick_List_DI_Document_Lines.Add()
+                    End If
+                    Sales_Order_DI_Document_Lines.SetCurrentLine(j)
+
+                    Pick_List_DI_Document_Lines.BaseObjectType = "17"
+                    Pick_List_DI_Document_Lines.OrderEntry = OrderDocEntry
+                    Pick_List_DI_Document_Lines.OrderRowID = j
+                    Pick_List_DI_Document_Lines.ReleasedQuantity = Sales_Order_DI_Document_Lines.Quantity
+
+                Next
+
+                If Pick_List_DI_oPickLists.Add() <> 0 Then
+
+                    Dim DI_api_error_message As String = G_DI_Company.GetLastErrorDescription()
+                    G_DI_Company.GetLastError(DI_api_error_code, DI_api_error_message)
+
+                    Runtime.InteropServices.Marshal.ReleaseComObject(Sales_Order_DI_oDocuments)
+                    Runtime.InteropServices.Marshal.ReleaseComObject(Pick_List_DI_oPickLists)
+
+                    errorMessage = "Failed to Add PickList. DI : " & DI_api_error_message
+                    Return False
+                Else
+
+                    Dim Pick_List_Doc_Entry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+
+                    Return True
+                End If
+
+            Else
+                errorMessage = "Sales Order not found."
+                Return False
+            End If
+        Catch ex As Exception
+            Try
+                G_DI_Company.Disconnect()
+            Catch ex1 As Exception
+
+            End Try
+            errorMessage = ex.Message.ToString
+            Return False
+
+        End Try
+    End Function
+
+End Class
+End Namespace
