@@ -111,10 +111,9 @@ Partial Public Class GARROLIN_PostController
                 aRows = dtReturnItem.Select("Status='N'")
                 If (aRows.Count() > 0) Then
                     Dim dtFilterItems_SORET As New DataTable
-                    ' Groups are built from all rows, including Status 'Y'. The select below keeps
-                    ' only 'N' rows. CopyToDataTable throws on an empty result, so a delivery with
-                    ' only 'Y' rows ends in the catch below.
-                    Dim groupQuery = From r In dtReturnItem
+                    ' Groups are built from the Status 'N' rows only, so every delivery grouped has
+                    ' rows for the select below.
+                    Dim groupQuery = From r In aRows
                                Group By DODocEntry = r.Field(Of String)("DODocEntry") Into g = Group
                                Select New With {DODocEntry}
 
@@ -316,11 +315,9 @@ Partial Public Class GARROLIN_PostController
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                     Dim cntrLine As Integer = 0
-                    ' cntr is the position of the request item, so the card code is read from the
-                    ' detail row at that same position and only lines for that card code go on
-                    ' this invoice. If the detail table has fewer rows than that position, the
-                    ' lookup throws and the outer catch rolls everything back.
-                    Dim aRows_ = dtDODetails.Select("CardCode='" & dtDODetails.Rows(cntr)("CardCode").ToString().Trim() & "'")
+                    ' The card code is read from the first row of this item's own delivery details, and
+                    ' only lines for that card code go on this invoice.
+                    Dim aRows_ = dtDODetails.Select("CardCode='" & dtDODetails.Rows(0)("CardCode").ToString().Trim() & "'")
                     Do While aRows_.Length > cntrLine
                         Dim oCardCode As String = aRows_(cntrLine)("CardCode")
                         oInvoice.Lines.BaseEntry = xssProtection(aRows_(cntrLine)("DODocEntry"))

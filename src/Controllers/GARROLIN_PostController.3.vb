@@ -71,15 +71,15 @@ Namespace Controllers
                 Dim cmd As New SqlCommand("GARROLIN_SP_GetSeriesDetails")
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
-                cmd.Parameters.AddWithValue("@ObjType", "202")
-                Dim dtSeries As DataTable = DBSQL.getValueFromSP(cmd, "")
+                cmd.Parameters.AddWithValue("@ObjType", "203")
+                Dim dtSeries As DataTable = DBSQL.getValueFromSP(cmd, Entity)
 
                 If dtSeries.Rows.Count > 0 Then
                     Dim DocDate As String = dtSeries.Rows(0)("DocDate").ToString
                     Dim oDocument As SAPbobsCOM.Documents
                     oDocument = company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDownPayments)
 
-                    oDocument.DocObjectCode = SAPbobsCOM.BoObjectTypes.oOrders
+                    oDocument.DocObjectCode = SAPbobsCOM.BoObjectTypes.oDownPayments
 
                     oDocument.CardCode = CardCode
                     oDocument.SalesPersonCode = ARDownPaymentInv.SalesExecutive
@@ -168,13 +168,16 @@ Namespace Controllers
                         Dim DocEntry As String = company.GetNewObjectKey.Trim.ToString
                         Dim refID As String = ""
 
-                        If Post_IncomingPayment(DocEntry, company, errMsg) = False Then
+                        If Post_IncomingPayment(DocEntry, company, errMsg, SAPbobsCOM.BoObjectTypes.oDownPayments) = False Then
                             dtError = getErrorTable("-2222", errMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         If DeleteItemDetails(ARDownPaymentInv.RefId, refID) = False Then
                             dtError = getErrorTable("-2222", refID)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+                        End If
+                        If company.InTransaction = True Then
+                            company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                         End If
 
                         cmd = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")

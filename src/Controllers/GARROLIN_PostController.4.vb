@@ -79,7 +79,7 @@ Partial Public Class GARROLIN_PostController
                     val.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
                     val.Lines.LineTotal = xssProtection(Item.Amount)
                     val.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(Item.Scheme)
-                    TotalValue += val.Lines.Quantity + val.Lines.TaxTotal
+                    TotalValue += val.Lines.LineTotal + val.Lines.TaxTotal
                     cnt = 0
                     Do While dts.Rows.Count > cnt
                         val.Lines.BatchNumbers.BatchNumber = dts.Rows(cnt)("BatchNo")

@@ -9,7 +9,7 @@ Partial Public Class GARROLIN_PostController
     Inherits ApiController
 
 #Region "Incoming Payment"
-    Public Function Post_IncomingPayment(ByVal invDocEntry As String, ByRef G_DI_Company As SAPbobsCOM.Company, ByRef errorMessage As String) As Boolean
+    Public Function Post_IncomingPayment(ByVal invDocEntry As String, ByRef G_DI_Company As SAPbobsCOM.Company, ByRef errorMessage As String, Optional ByVal invType As SAPbobsCOM.BoObjectTypes = SAPbobsCOM.BoObjectTypes.oInvoices) As Boolean
         Dim oPayment As SAPbobsCOM.Payments
         oPayment = Nothing
         Dim ret As Integer
@@ -22,14 +22,14 @@ Partial Public Class GARROLIN_PostController
             cmd.Parameters.AddWithValue("@ObjType", "24")
             Dim dt As DataTable = DBSQL.getValueFromSP(cmd, Entity)
             If dt.Rows.Count > 0 Then
-                oARINV = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
+                oARINV = G_DI_Company.GetBusinessObject(invType)
                 If oARINV.GetByKey(CInt(invDocEntry)) Then
                     oPayment.CardCode = oARINV.CardCode
                     oPayment.BPLID = oARINV.BPL_IDAssignedToInvoice
                     oPayment.Series = Convert.ToInt16(dt.Rows(0).Item("Series").ToString())
                     oPayment.Invoices.SetCurrentLine(0)
                     oPayment.Invoices.DocEntry = oARINV.DocEntry
-                    oPayment.Invoices.InvoiceType = SAPbobsCOM.BoRcptInvTypes.it_Invoice
+                    oPayment.Invoices.InvoiceType = invType
                     oPayment.CashSum = oARINV.DocTotal
                     oPayment.Invoices.Add()
                     ret = oPayment.Add()

@@ -462,7 +462,7 @@ Partial Public Class GARROLIN_PostController
             End If
         Catch ex As Exception
             dtError = getErrorTable("-2222", ex.Message)
-            Return Request.CreateResponse(HttpStatusCode.OK, ex.Message)
+            Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function
 

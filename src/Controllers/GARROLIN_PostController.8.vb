@@ -279,7 +279,7 @@ Namespace Controllers
 
                     Dim oGoodReceipt As SAPbobsCOM.Documents
                     oGoodReceipt = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
-                    oGoodReceipt.DocObjectCode = SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes
+                    oGoodReceipt.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInventoryGenEntry
                     ' Both documents are booked against branch 1, whatever the request contains.
                     oGoodReceipt.BPL_IDAssignedToInvoice = xssProtection(1)
                     oGoodReceipt.Series = Convert.ToInt64(xssProtection(dtTable.Rows(0).Item("Series").ToString))

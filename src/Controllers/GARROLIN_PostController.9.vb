@@ -49,11 +49,8 @@ Partial Public Class GARROLIN_PostController
                     Dim erMsg As String = ""
                     If Not PostApprovalForDocuments(G_DI_Company, UserId, CardCode, Lrow.PriceListNumber, "", "4", erMsg) Then
                         G_DI_Company.Disconnect()
-                        NewRow = dtTable.NewRow
-                        NewRow("ReturnCode") = "-2222"
-                        NewRow("ReturnMsg") = erMsg
-                        dtTable.Rows.Add(NewRow)
-                        Return Request.CreateResponse(HttpStatusCode.OK, dtTable)
+                        dtError = getErrorTable("-2222", erMsg)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                 End If
             Next

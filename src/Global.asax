@@ -1,0 +1,1 @@
+<%@ Application Inherits="BELROTEC.WebApiApplication" Language="C#" %>
