@@ -206,7 +206,7 @@ Namespace SAPbobsCOM
             Dim head As DataTable = company.Query("SELECT * FROM " & t(0) & " WHERE DocEntry=@p0", DocEntry)
             If head.Rows.Count = 0 Then Return False
             Mapper.Load(Me, head.Rows(0), HeaderMap)
-            Lines.LoadRows(company.Query("SELECT rowid,* FROM " & t(1) & " WHERE DocEntry=@p0 ORDER BY LineNum", DocEntry), LineMap)
+            Lines.LoadRows(company.Query("SELECT rowid AS rowid,* FROM " & t(1) & " WHERE DocEntry=@p0 ORDER BY LineNum", DocEntry), LineMap)
             Return True
         End Function
 

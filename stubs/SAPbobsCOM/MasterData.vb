@@ -22,11 +22,11 @@ Namespace SAPbobsCOM
 
         ''' <summary>Reads the business partner from OCRD with its addresses from CRD1.</summary>
         Public Function GetByKey(ByVal CardCode As String) As Boolean
-            Dim dt As DataTable = company.Query("SELECT rowid,* FROM OCRD WHERE CardCode=@p0", CardCode)
+            Dim dt As DataTable = company.Query("SELECT rowid AS rowid,* FROM OCRD WHERE CardCode=@p0", CardCode)
             If dt.Rows.Count = 0 Then Return False
             Mapper.Load(Me, dt.Rows(0), Map)
             rowId = dt.Rows(0)("rowid")
-            Addresses.LoadRows(company.Query("SELECT rowid,* FROM CRD1 WHERE CardCode=@p0 ORDER BY LineNum", CardCode), AddressMap)
+            Addresses.LoadRows(company.Query("SELECT rowid AS rowid,* FROM CRD1 WHERE CardCode=@p0 ORDER BY LineNum", CardCode), AddressMap)
             Return True
         End Function
 
@@ -99,7 +99,7 @@ Namespace SAPbobsCOM
         Public Function GetByKey(ByVal ItemCode As String) As Boolean
             If company.Query("SELECT 1 FROM OITM WHERE ItemCode=@p0", ItemCode).Rows.Count = 0 Then Return False
             Me.ItemCode = ItemCode
-            PriceList.LoadRows(company.Query("SELECT rowid,* FROM ITM1 WHERE ItemCode=@p0 ORDER BY PriceList", ItemCode), PriceMap)
+            PriceList.LoadRows(company.Query("SELECT rowid AS rowid,* FROM ITM1 WHERE ItemCode=@p0 ORDER BY PriceList", ItemCode), PriceMap)
             Return True
         End Function
 
@@ -179,7 +179,7 @@ Namespace SAPbobsCOM
         End Sub
 
         Public Function GetByParams(ByVal params As GeneralDataParams) As GeneralData
-            Dim dt As DataTable = company.Query("SELECT rowid,* FROM """ & Table & """ WHERE " & Key & "=@p0", params.GetProperty(Key))
+            Dim dt As DataTable = company.Query("SELECT rowid AS rowid,* FROM """ & Table & """ WHERE " & Key & "=@p0", params.GetProperty(Key))
             If dt.Rows.Count = 0 Then Throw New Exception("No matching records found in " & Table & " for " & Key & " " & params.GetProperty(Key).ToString() & ".")
             Dim data As New GeneralData(Me)
             For Each c As DataColumn In dt.Columns
@@ -208,7 +208,7 @@ Namespace SAPbobsCOM
         Friend Function Children(ByVal data As GeneralData, ByVal name As String) As GeneralDataCollection
             Dim rows As New GeneralDataCollection(Me)
             If data.RowId IsNot Nothing Then
-                Dim dt As DataTable = company.Query("SELECT rowid,* FROM ""@" & name & """ WHERE " & Key & "=@p0 ORDER BY LineId", data.Values(Key))
+                Dim dt As DataTable = company.Query("SELECT rowid AS rowid,* FROM ""@" & name & """ WHERE " & Key & "=@p0 ORDER BY LineId", data.Values(Key))
                 For Each r As DataRow In dt.Rows
                     Dim row As New GeneralData(Me)
                     For Each c As DataColumn In dt.Columns

@@ -94,16 +94,17 @@ CREATE TABLE INV9 (DocEntry INTEGER, LineNum INTEGER, BaseAbs INTEGER, DrawnSum 
 CREATE TABLE IBT1 (ItemCode TEXT, BatchNum TEXT, WhsCode TEXT, BaseType INTEGER, BaseEntry INTEGER, BaseLinNum INTEGER, Quantity REAL);
 CREATE TABLE INV12 (DocEntry INTEGER PRIMARY KEY, FormNo TEXT);
 
--- Sample documents of C0001: a sales order, its delivery, an A/R invoice, a return request and a down payment invoice.
+-- Sample documents of C0001: a sales order, its two deliveries, an A/R invoice, a return request and a down payment invoice.
 INSERT INTO ORDR (DocEntry, DocNum, ObjType, Series, CardCode, DocDate, DocDueDate, TaxDate, BPLId, DocCur, DocTotal, U_STATUS) VALUES
  (1, 1, 17, 1701, 'C0001', '2026-11-02', '2026-11-10', '2026-11-02', 1, 'INR', 5900, 'O');
 INSERT INTO RDR1 (DocEntry, LineNum, ItemCode, WhsCode, Quantity, Price, LineTotal, TaxCode, VatSum) VALUES
  (1, 0, 'FG0001', 'WH01', 10, 250, 2500, 'GST18', 450), (1, 1, 'FG0003', 'WH01', 2, 900, 1800, 'GST18', 324);
 INSERT INTO ODLN (DocEntry, DocNum, ObjType, Series, CardCode, DocDate, DocDueDate, TaxDate, BPLId, DocCur, DocTotal) VALUES
- (1, 1, 15, 1501, 'C0001', '2026-11-05', '2026-11-05', '2026-11-05', 1, 'INR', 5074);
+ (1, 1, 15, 1501, 'C0001', '2026-11-05', '2026-11-05', '2026-11-05', 1, 'INR', 2950),
+ (2, 2, 15, 1501, 'C0001', '2026-11-06', '2026-11-06', '2026-11-06', 1, 'INR', 2124);
 INSERT INTO DLN1 (DocEntry, LineNum, ItemCode, WhsCode, Quantity, Price, LineTotal, TaxCode, VatSum, BaseType, BaseEntry, BaseLine) VALUES
- (1, 0, 'FG0001', 'WH01', 10, 250, 2500, 'GST18', 450, 17, 1, 0), (1, 1, 'FG0003', 'WH01', 2, 900, 1800, 'GST18', 324, 17, 1, 1);
-INSERT INTO IBT1 VALUES ('FG0001', 'B-W-001', 'WH01', 15, 1, 0, 10), ('FG0003', 'B-P-001', 'WH01', 15, 1, 1, 2), ('FG0001', 'B-W-001', 'WH01', 13, 1, 0, 10);
+ (1, 0, 'FG0001', 'WH01', 10, 250, 2500, 'GST18', 450, 17, 1, 0), (2, 0, 'FG0003', 'WH01', 2, 900, 1800, 'GST18', 324, 17, 1, 1);
+INSERT INTO IBT1 VALUES ('FG0001', 'B-W-001', 'WH01', 15, 1, 0, 10), ('FG0003', 'B-P-001', 'WH01', 15, 2, 0, 2), ('FG0001', 'B-W-001', 'WH01', 13, 1, 0, 10);
 INSERT INTO OINV (DocEntry, DocNum, ObjType, Series, CardCode, DocDate, DocDueDate, TaxDate, BPLId, NumAtCard, DocCur, SlpCode, GroupNum, DocTotal) VALUES
  (1, 1, 13, 1301, 'C0001', '2026-11-06', '2026-12-06', '2026-11-06', 1, 'PO-778', 'INR', 1, 2, 2950);
 INSERT INTO INV1 (DocEntry, LineNum, ItemCode, WhsCode, Quantity, Price, LineTotal, TaxCode, VatSum) VALUES
