@@ -67,6 +67,18 @@ Public Class EInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub EWayBillServiceFailureAnswersTheErrorTable()
+        Answer(FirstAnswer.Value, "-0000")
+        Dim url As String = Scalar("SELECT Url_EWB FROM [@GARROLIN_EINV_SETTING]").ToString()
+        Try
+            Query("UPDATE [@GARROLIN_EINV_SETTING] SET Url_EWB = @p0", url & "/missing")
+            Assert.Contains("404", Answer(Post(EwbPath, New With {.DocEntry = "1"}), "-2222"))
+        Finally
+            Query("UPDATE [@GARROLIN_EINV_SETTING] SET Url_EWB = @p0", url)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NonNumericDocEntryIsRefused()
         For Each path As String In {GenPath, EwbPath}
             For Each docEntry As String In {"abc", "1 OR 1=1"}
