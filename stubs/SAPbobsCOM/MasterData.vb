@@ -227,23 +227,14 @@ Namespace SAPbobsCOM
     End Class
 
     Public Class GeneralData
+        Inherits GeneralDataParams
         Private ReadOnly service As GeneralService
-        Friend ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Children As New Dictionary(Of String, GeneralDataCollection)(StringComparer.OrdinalIgnoreCase)
         Friend RowId As Object
 
         Friend Sub New(ByVal service As GeneralService)
             Me.service = service
         End Sub
-
-        Public Sub SetProperty(ByVal name As String, ByVal value As Object)
-            Values(name) = value
-        End Sub
-
-        Public Function GetProperty(ByVal name As String) As Object
-            If Not Values.ContainsKey(name) Then Throw New Exception("Property '" & name & "' is not set.")
-            Return Values(name)
-        End Function
 
         ''' <summary>The rows of a child table; those of a stored object are read on first use.</summary>
         Public Function Child(ByVal name As String) As GeneralDataCollection
@@ -267,8 +258,9 @@ Namespace SAPbobsCOM
         End Function
     End Class
 
+    ''' <summary>Named values; GeneralData keeps its columns the same way.</summary>
     Public Class GeneralDataParams
-        Private ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Friend ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub SetProperty(ByVal name As String, ByVal value As Object)
             Values(name) = value
