@@ -153,6 +153,10 @@ Namespace SAPbobsCOM
             Return DocTables(type)
         End Function
 
+        Friend Sub CardMustExist(ByVal company As Company, ByVal CardCode As String)
+            MustExist(company, "SELECT 1 FROM OCRD WHERE CardCode=@p0", "Business partner '" & CardCode & "' does not exist.", CardCode)
+        End Sub
+
         Friend Sub MustExist(ByVal company As Company, ByVal sql As String, ByVal message As String, ParamArray args() As Object)
             If company.Query(sql, args).Rows.Count = 0 Then Throw New Exception(message)
         End Sub
@@ -222,7 +226,7 @@ Namespace SAPbobsCOM
                     Dim filled As List(Of Document_Lines) = Lines.Filled(Of Document_Lines)()
                     If filled.Count = 0 Then Throw New Exception("The document has no lines.")
                     Dim stock As Boolean = DocObjectCode = BoObjectTypes.oInventoryGenEntry OrElse DocObjectCode = BoObjectTypes.oInventoryGenExit
-                    If Not stock Then MustExist(company, "SELECT 1 FROM OCRD WHERE CardCode=@p0", "Business partner '" & CardCode & "' does not exist.", CardCode)
+                    If Not stock Then CardMustExist(company, CardCode)
                     Dim total As Double = 0
                     For Each l As Document_Lines In filled
                         If l.BaseType > 0 Then
@@ -316,7 +320,7 @@ Namespace SAPbobsCOM
         Public Function Add() As Integer
             Return company.Store(
                 Sub()
-                    MustExist(company, "SELECT 1 FROM OCRD WHERE CardCode=@p0", "Business partner '" & CardCode & "' does not exist.", CardCode)
+                    CardMustExist(company, CardCode)
                     Dim paid As List(Of Payments_Invoices) = Invoices.Filled(Of Payments_Invoices)()
                     For Each p As Payments_Invoices In paid
                         MustExist(company, "SELECT 1 FROM " & Tables(p.InvoiceType)(0) & " WHERE DocEntry=@p0", "Document " & CInt(p.InvoiceType) & "/" & p.DocEntry & " to pay does not exist.", p.DocEntry)

@@ -1,5 +1,3 @@
-Imports System.Net.Http
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
@@ -8,10 +6,6 @@ Imports Xunit
 ''' Each test uses its own RefId (or its own rows) and puts back shared rows it changes.
 ''' </summary>
 Public Class CartTests
-
-    Private Shared Function PostAs(user As String, password As String, path As String, body As Object) As JArray
-        Return Table(Send(HttpMethod.Post, path, JsonConvert.SerializeObject(body), user:=user, password:=password))
-    End Function
 
     ''' <summary>The rows a query gives, each as its values joined with "|".</summary>
     Private Shared Function Rows(sql As String, ParamArray args() As Object) As String()

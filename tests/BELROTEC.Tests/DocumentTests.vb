@@ -158,7 +158,7 @@ Public Class DocumentTests
         ' A user with no approval template is refused and the requested price is not kept.
         Assert.Equal("Approval Template not found", Answer(Post("/Api/Post_UpdatePriceList", change), "-2222"))
         Assert.True(IsDBNull(Scalar("SELECT U_NEWPRICE FROM ITM1 WHERE ItemCode='FG0002' AND PriceList=2")))
-        Answer(Table(Send(Net.Http.HttpMethod.Post, "/Api/Post_UpdatePriceList", Newtonsoft.Json.JsonConvert.SerializeObject(change), "admin", "adminpw")), "-0000")
+        Answer(PostAs("admin", "adminpw", "/Api/Post_UpdatePriceList", change), "-0000")
         Dim price As DataRow = Query("SELECT Price, U_NEWPRICE, U_EFFDATE, U_APPROVAL FROM ITM1 WHERE ItemCode='FG0002' AND PriceList=2").Rows(0)
         Assert.Equal(255.0, CDbl(price("U_NEWPRICE")))
         Assert.Equal("2027-01-01", CStr(price("U_EFFDATE")))

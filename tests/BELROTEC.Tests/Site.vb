@@ -38,6 +38,10 @@ Public Module Site
         Return Table(Send(HttpMethod.Post, path, Newtonsoft.Json.JsonConvert.SerializeObject(body)))
     End Function
 
+    Public Function PostAs(ByVal user As String, ByVal password As String, ByVal path As String, ByVal body As Object) As JArray
+        Return Table(Send(HttpMethod.Post, path, Newtonsoft.Json.JsonConvert.SerializeObject(body), user, password))
+    End Function
+
     ''' <summary>Asserts a ReturnCode / ReturnMsg answer and gives its message.</summary>
     Public Function Answer(ByVal rows As JArray, ByVal code As String) As String
         Assert.Equal(1, rows.Count)
