@@ -215,9 +215,10 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>
-        ''' Stores the document with its lines, batches and down payments to draw. A line based on another document's
-        ''' line takes its item from it. Refuses a document without lines, an unknown business partner or item, and
-        ''' a base line that is not stored.
+        ''' Stores the document with its lines, batches and down payments to draw; an A/R invoice also gets its tax
+        ''' extension row (INV12). A line given only its total gets the unit price that makes that total. A line based
+        ''' on another document's line takes its item, price, discount and its tax for the quantity taken. Refuses a
+        ''' document without lines, an unknown business partner or item, and a base line that is not stored.
         ''' </summary>
         Public Function Add() As Integer
             Return company.Store(
@@ -237,7 +238,10 @@ Namespace SAPbobsCOM
                             If l.WarehouseCode = "" Then l.WarehouseCode = b("WhsCode").ToString()
                             If l.TaxCode = "" Then l.TaxCode = b("TaxCode").ToString()
                             If l.Price = 0 AndAlso Not IsDBNull(b("Price")) Then l.Price = CDbl(b("Price"))
+                            If l.DiscountPercent = 0 AndAlso Not IsDBNull(b("DiscPrcnt")) Then l.DiscountPercent = CDbl(b("DiscPrcnt"))
+                            If l.TaxTotal = 0 AndAlso Not IsDBNull(b("VatSum")) AndAlso CDbl(b("Quantity")) <> 0 Then l.TaxTotal = Math.Round(CDbl(b("VatSum")) * l.Quantity / CDbl(b("Quantity")), 2)
                         End If
+                        If l.Price = 0 AndAlso l.LineTotal <> 0 AndAlso l.Quantity <> 0 Then l.Price = Math.Round(l.LineTotal / l.Quantity / (1 - l.DiscountPercent / 100), 6)
                         MustExist(company, "SELECT 1 FROM OITM WHERE ItemCode=@p0", "Item '" & l.ItemCode & "' does not exist.", l.ItemCode)
                         If l.LineTotal = 0 Then l.LineTotal = Math.Round(l.Quantity * l.Price * (1 - l.DiscountPercent / 100), 2)
                         total += l.LineTotal + l.TaxTotal
@@ -253,6 +257,7 @@ Namespace SAPbobsCOM
                     If DocDueDate = Date.MinValue Then DocDueDate = DocDate
                     If TaxDate = Date.MinValue Then TaxDate = DocDate
                     company.Insert(t(0), Values(Me, HeaderMap, UserFields))
+                    If t(0) = "OINV" Then company.Insert("INV12", New Dictionary(Of String, Object) From {{"DocEntry", DocEntry}})
                     For i As Integer = 0 To filled.Count - 1
                         Dim line As Dictionary(Of String, Object) = Values(filled(i), LineMap, filled(i).UserFields)
                         line("DocEntry") = DocEntry
@@ -316,14 +321,16 @@ Namespace SAPbobsCOM
         Public Property CashSum As Double
         Public ReadOnly Property Invoices As New Payments_Invoices
 
-        ''' <summary>Stores the payment with the documents it pays; each must be stored under its type.</summary>
+        ''' <summary>Stores the payment with the documents it pays; each must be stored under its type. A line with no sum applied applies the document's total.</summary>
         Public Function Add() As Integer
             Return company.Store(
                 Sub()
                     CardMustExist(company, CardCode)
                     Dim paid As List(Of Payments_Invoices) = Invoices.Filled(Of Payments_Invoices)()
                     For Each p As Payments_Invoices In paid
-                        MustExist(company, "SELECT 1 FROM " & Tables(p.InvoiceType)(0) & " WHERE DocEntry=@p0", "Document " & CInt(p.InvoiceType) & "/" & p.DocEntry & " to pay does not exist.", p.DocEntry)
+                        Dim doc As DataTable = company.Query("SELECT DocTotal FROM " & Tables(p.InvoiceType)(0) & " WHERE DocEntry=@p0", p.DocEntry)
+                        If doc.Rows.Count = 0 Then Throw New Exception("Document " & CInt(p.InvoiceType) & "/" & p.DocEntry & " to pay does not exist.")
+                        If p.SumApplied = 0 AndAlso Not IsDBNull(doc.Rows(0)(0)) Then p.SumApplied = CDbl(doc.Rows(0)(0))
                     Next
                     Dim entry As Integer = company.NextKey("ORCT", "DocEntry")
                     company.Insert("ORCT", New Dictionary(Of String, Object) From {

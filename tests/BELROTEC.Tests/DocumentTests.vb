@@ -21,7 +21,7 @@ Public Class DocumentTests
     End Function
 
     ''' <summary>The DocEntry of the document a message names by its number, e.g. "Your Order No. SO/3 ...".</summary>
-    Private Shared Function EntryOf(ByVal table As String, ByVal message As String) As Integer
+    Friend Shared Function EntryOf(ByVal table As String, ByVal message As String) As Integer
         Dim number As String = Text.RegularExpressions.Regex.Match(message, "[A-Z]+/(\d+)").Groups(1).Value
         Return CInt(Scalar("SELECT DocEntry FROM " & table & " WHERE DocNum=@p0", number))
     End Function
@@ -65,7 +65,7 @@ Public Class DocumentTests
         Assert.Equal(before, Scalar("SELECT COUNT(*) FROM ORDR"))
     End Sub
 
-    Private Shared Function Invoice(ByVal refId As String, ByVal qty As Double) As Object
+    Friend Shared Function Invoice(ByVal refId As String, ByVal qty As Double) As Object
         Return New With {.RefId = refId, .DocumentDate = "20261216", .DeliveryDate = "20261231", .ReferenceNo = "R-" & refId, .Branch = "1",
             .CardCode = "C0001", .Currency = "INR", .DocumentSeries = "1301", .ContactPerson = "1", .SalesExecutive = "1", .PaymentTerm = "2",
             .BillToAddress = "BILL-MAIN", .ShipToAddress = "SHIP-MAIN", .ShippingType = "1", .Remarks = "portal", .DocumentSeriesName = "INV",
@@ -88,6 +88,9 @@ Public Class DocumentTests
         Dim paid As DataRow = Query("SELECT R.InvType, O.CashSum FROM RCT2 R JOIN ORCT O ON O.DocEntry=R.DocNum WHERE R.DocEntry=@p0", entry).Rows(0)
         Assert.Equal(13L, paid("InvType"))
         Assert.Equal(1180.0, CDbl(paid("CashSum")), 2)
+        ' The payment applies the invoice's total, so the dealer's report shows nothing due on it.
+        Dim report As JToken = GetTable("/Api/Get_Invoicewise_Report_FENDABEX").Single(Function(r) CInt(r("DocEntry")) = entry)
+        Assert.Equal(0.0, CDbl(report("DueAmount")), 2)
     End Sub
 
     <Fact>
@@ -113,6 +116,19 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseBillFromAPortalInvoiceCarriesItsAmounts()
+        ' The portal sends the invoice line's total after discount and no unit price; the bill copies price and discount.
+        Dim request As JObject = JObject.FromObject(Invoice("PB1", 2))
+        request("Items")(0)("DiscountPercent") = 10
+        request("Items")(0)("Amount") = 450
+        Dim source As Integer = EntryOf("OINV", Answer(Post("/Api/Post_ARInvoiceWithIncomingPayment", request), "-0000"))
+        Dim entry As Integer = EntryOf("OPCH", Answer(Post("/Api/Post_PurchaseBill", New With {.DocKey = CStr(source)}), "-0000"))
+        Dim line As DataRow = Query("SELECT Price, LineTotal FROM PCH1 WHERE DocEntry=@p0", entry).Rows(0)
+        Assert.Equal(250.0, CDbl(line("Price")), 2)
+        Assert.Equal(450.0, CDbl(line("LineTotal")), 2)
+    End Sub
+
+    <Fact>
     Public Sub CreditMemoLinesBasedOnInvoiceAndReturnRequest()
         Dim request As JObject = JObject.FromObject(New With {.RefId = "CM1", .Branch = "1", .CardCode = "C0001", .DocumentSeries = "1401",
             .Items = {New With {.ItemCode = "FG0001", .Warehouse = "WH01", .Quantity = 1.0, .TaxCode = "GST18", .BaseType = "13", .BaseEntry = "1", .BaseLine = "0", .BaseRef = "INV/1"},
@@ -121,6 +137,8 @@ Public Class DocumentTests
         Dim lines As DataTable = Query("SELECT BaseType, BaseEntry, ItemCode FROM RIN1 WHERE DocEntry=@p0 ORDER BY LineNum", entry)
         Assert.Equal({13L, 234000031L}, lines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("BaseType"))).ToArray())
         Assert.Equal("DI API : Based on Return Request No : RR/1", CStr(Scalar("SELECT Comments FROM ORIN WHERE DocEntry=@p0", entry)))
+        ' Each line takes its base line's price and tax for the one unit taken: 2 x (250 + 45).
+        Assert.Equal(590.0, CDbl(Scalar("SELECT DocTotal FROM ORIN WHERE DocEntry=@p0", entry)), 2)
         ' A line based on an invoice line that is not stored is refused and nothing is kept.
         request("Items")(1)("BaseLine") = "9"
         Dim count As Object = Scalar("SELECT COUNT(*) FROM ORIN")

@@ -4,7 +4,7 @@ Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
-''' E-invoice (IRN) and e-way bill jobs on the sample A/R invoice 1, against the e-invoice stand-in.
+''' E-invoice (IRN) and e-way bill jobs on the sample A/R invoice 1 and on one the portal posts, against the e-invoice stand-in.
 ''' The first generation runs once (whichever test needs it first), so the tests do not depend on order.
 ''' </summary>
 Public Class EInvoiceTests
@@ -76,6 +76,15 @@ Public Class EInvoiceTests
         Finally
             Query("UPDATE [@GARROLIN_EINV_SETTING] SET Url_EWB = @p0", url)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub PortalInvoiceGetsItsIrnThenItsEWayBill()
+        Dim entry As Integer = DocumentTests.EntryOf("OINV", Answer(Post("/Api/Post_ARInvoice", DocumentTests.Invoice("EI1", 1)), "-0000"))
+        Answer(Post(GenPath, New With {.DocEntry = CStr(entry)}), "-0000")
+        Assert.Matches("^[0-9a-f]{64}$", If(Scalar("SELECT FormNo FROM INV12 WHERE DocEntry=@p0", entry), "").ToString())
+        Answer(Post(EwbPath, New With {.DocEntry = CStr(entry)}), "-0000")
+        Assert.Matches("^[0-9]+$", Scalar("SELECT U_WAYBILNO FROM OINV WHERE DocEntry=@p0", entry).ToString())
     End Sub
 
     <Fact>
