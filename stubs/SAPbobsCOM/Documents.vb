@@ -157,9 +157,11 @@ Namespace SAPbobsCOM
             MustExist(company, "SELECT 1 FROM OCRD WHERE CardCode=@p0", "Business partner '" & CardCode & "' does not exist.", CardCode)
         End Sub
 
-        Friend Sub MustExist(ByVal company As Company, ByVal sql As String, ByVal message As String, ParamArray args() As Object)
-            If company.Query(sql, args).Rows.Count = 0 Then Throw New Exception(message)
-        End Sub
+        Friend Function MustExist(ByVal company As Company, ByVal sql As String, ByVal message As String, ParamArray args() As Object) As DataTable
+            Dim dt As DataTable = company.Query(sql, args)
+            If dt.Rows.Count = 0 Then Throw New Exception(message)
+            Return dt
+        End Function
     End Module
 
     Public Class Documents
@@ -231,9 +233,8 @@ Namespace SAPbobsCOM
                     Dim total As Double = 0
                     For Each l As Document_Lines In filled
                         If l.BaseType > 0 Then
-                            Dim base As DataTable = company.Query("SELECT * FROM " & Tables(l.BaseType)(1) & " WHERE DocEntry=@p0 AND LineNum=@p1", l.BaseEntry, l.BaseLine)
-                            If base.Rows.Count = 0 Then Throw New Exception("Base document line " & l.BaseType & "/" & l.BaseEntry & "/" & l.BaseLine & " does not exist.")
-                            Dim b As DataRow = base.Rows(0)
+                            Dim b As DataRow = MustExist(company, "SELECT * FROM " & Tables(l.BaseType)(1) & " WHERE DocEntry=@p0 AND LineNum=@p1",
+                                "Base document line " & l.BaseType & "/" & l.BaseEntry & "/" & l.BaseLine & " does not exist.", l.BaseEntry, l.BaseLine).Rows(0)
                             l.ItemCode = b("ItemCode").ToString()
                             If l.WarehouseCode = "" Then l.WarehouseCode = b("WhsCode").ToString()
                             If l.TaxCode = "" Then l.TaxCode = b("TaxCode").ToString()
@@ -328,9 +329,8 @@ Namespace SAPbobsCOM
                     CardMustExist(company, CardCode)
                     Dim paid As List(Of Payments_Invoices) = Invoices.Filled(Of Payments_Invoices)()
                     For Each p As Payments_Invoices In paid
-                        Dim doc As DataTable = company.Query("SELECT DocTotal FROM " & Tables(p.InvoiceType)(0) & " WHERE DocEntry=@p0", p.DocEntry)
-                        If doc.Rows.Count = 0 Then Throw New Exception("Document " & CInt(p.InvoiceType) & "/" & p.DocEntry & " to pay does not exist.")
-                        If p.SumApplied = 0 AndAlso Not IsDBNull(doc.Rows(0)(0)) Then p.SumApplied = CDbl(doc.Rows(0)(0))
+                        Dim docTotal As Object = MustExist(company, "SELECT DocTotal FROM " & Tables(p.InvoiceType)(0) & " WHERE DocEntry=@p0", "Document " & CInt(p.InvoiceType) & "/" & p.DocEntry & " to pay does not exist.", p.DocEntry).Rows(0)(0)
+                        If p.SumApplied = 0 AndAlso Not IsDBNull(docTotal) Then p.SumApplied = CDbl(docTotal)
                     Next
                     Dim entry As Integer = company.NextKey("ORCT", "DocEntry")
                     company.Insert("ORCT", New Dictionary(Of String, Object) From {

@@ -129,8 +129,7 @@ Namespace SAPbobsCOM
 
         ''' <summary>The service of a user-defined object registered in OUDO.</summary>
         Public Function GetGeneralService(ByVal code As String) As GeneralService
-            Dim dt As DataTable = company.Query("SELECT TableName, TYPE FROM OUDO WHERE Code=@p0", code)
-            If dt.Rows.Count = 0 Then Throw New Exception("User-defined object '" & code & "' does not exist.")
+            Dim dt As DataTable = MustExist(company, "SELECT TableName, TYPE FROM OUDO WHERE Code=@p0", "User-defined object '" & code & "' does not exist.", code)
             Return New GeneralService(company, "@" & dt.Rows(0)("TableName").ToString(), CInt(dt.Rows(0)("TYPE")) = 3)
         End Function
     End Class
@@ -179,8 +178,8 @@ Namespace SAPbobsCOM
         End Sub
 
         Public Function GetByParams(ByVal params As GeneralDataParams) As GeneralData
-            Dim dt As DataTable = company.Query("SELECT rowid AS rowid,* FROM """ & Table & """ WHERE " & Key & "=@p0", params.GetProperty(Key))
-            If dt.Rows.Count = 0 Then Throw New Exception("No matching records found in " & Table & " for " & Key & " " & params.GetProperty(Key).ToString() & ".")
+            Dim dt As DataTable = MustExist(company, "SELECT rowid AS rowid,* FROM """ & Table & """ WHERE " & Key & "=@p0",
+                "No matching records found in " & Table & " for " & Key & " " & params.GetProperty(Key).ToString() & ".", params.GetProperty(Key))
             Dim data As New GeneralData(Me)
             For Each c As DataColumn In dt.Columns
                 If c.ColumnName <> "rowid" Then data.Values(c.ColumnName) = dt.Rows(0)(c)
