@@ -325,9 +325,12 @@ Module eInvoice
             ' The JSON reply becomes XML so fields can be found by XPath. "//Name" matches the
             ' first element of that name at any depth, and names are case-sensitive.
             ' DeserializeXmlNode throws if the JSON has more than one top-level property.
-            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
-            srTR.Close()
-            Strm.Close()
+            Try
+                r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
+            Finally
+                srTR.Close()
+                Strm.Close()
+            End Try
 
 
             ' Only a Status of ACT counts as generated. A reply with no Status node throws here,
@@ -389,8 +392,8 @@ Module eInvoice
                     ' info is appended exactly as the caller passed it in, because nothing on this
                     ' failure path assigns it.
                     errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " " & info
-                ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
-                    errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " " & info
+                ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
+                    errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " " & info
                 End If
 
                 Return False
@@ -435,16 +438,20 @@ Module eInvoice
 
         Dim Strm As System.IO.Stream = Cn.GetResponse.GetResponseStream
         Dim srTR As StreamReader = New StreamReader(Strm)
-        Dim r As XmlNode = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
-        ' When the reply wraps its payload in a data element, that element's text is itself JSON
-        ' and is parsed a second time under the root name ResponseData. The root name lets the
-        ' inner JSON have several top-level properties, which DeserializeXmlNode rejects
-        ' otherwise. The lookups below then search only the inner payload.
-        If r.SelectSingleNode("//data") IsNot Nothing Then
-            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(r.SelectSingleNode("//data").InnerText, "ResponseData")
-        End If
-        srTR.Close()
-        Strm.Close()
+        Dim r As XmlNode
+        Try
+            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
+            ' When the reply wraps its payload in a data element, that element's text is itself JSON
+            ' and is parsed a second time under the root name ResponseData. The root name lets the
+            ' inner JSON have several top-level properties, which DeserializeXmlNode rejects
+            ' otherwise. The lookups below then search only the inner payload.
+            If r.SelectSingleNode("//data") IsNot Nothing Then
+                r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(r.SelectSingleNode("//data").InnerText, "ResponseData")
+            End If
+        Finally
+            srTR.Close()
+            Strm.Close()
+        End Try
 
 
         ' Status, AckNo, AckDt, SignedInvoice and SignedQRCode are required. A missing node throws
@@ -552,9 +559,12 @@ Module eInvoice
 
             Strm = Cn.GetResponse.GetResponseStream
             srTR = New StreamReader(Strm)
-            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
-            srTR.Close()
-            Strm.Close()
+            Try
+                r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
+            Finally
+                srTR.Close()
+                Strm.Close()
+            End Try
 
             srTR.Close()
             Strm.Close()
@@ -594,9 +604,9 @@ Module eInvoice
 
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
 
-                        errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
+                        errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
 
                     Return False
@@ -618,7 +628,7 @@ Module eInvoice
 
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
 
@@ -684,9 +694,12 @@ Module eInvoice
 
             Strm = Cn.GetResponse.GetResponseStream
             srTR = New StreamReader(Strm)
-            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
-            srTR.Close()
-            Strm.Close()
+            Try
+                r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
+            Finally
+                srTR.Close()
+                Strm.Close()
+            End Try
 
             srTR.Close()
             Strm.Close()
@@ -702,8 +715,8 @@ Module eInvoice
                 Else
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
-                        errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
+                        errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
 
                     Return False
@@ -712,8 +725,8 @@ Module eInvoice
                 Try
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
-                        errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
+                        errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
                 Catch ex As Exception
 
@@ -768,9 +781,12 @@ Module eInvoice
 
             Strm = Cn.GetResponse.GetResponseStream
             srTR = New StreamReader(Strm)
-            r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
-            srTR.Close()
-            Strm.Close()
+            Try
+                r = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(srTR.ReadToEnd)
+            Finally
+                srTR.Close()
+                Strm.Close()
+            End Try
 
             srTR.Close()
             Strm.Close()
@@ -786,8 +802,8 @@ Module eInvoice
                 Else
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
-                        errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
+                        errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
 
                     Return False
@@ -796,8 +812,8 @@ Module eInvoice
                 Try
                     If r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
                         errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
-                    ElseIf r.SelectSingleNode("//ErrorMessage") IsNot Nothing Then
-                        errMessage = r.SelectSingleNode("//ErrorMessage").InnerText & " "
+                    ElseIf r.SelectSingleNode("//ErrorCode") IsNot Nothing Then
+                        errMessage = r.SelectSingleNode("//ErrorCode").InnerText & " "
                     End If
                 Catch ex As Exception
 

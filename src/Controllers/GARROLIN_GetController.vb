@@ -1053,8 +1053,7 @@ Public Class GARROLIN_GetController
         End If
         Dim oTableSplit() = TableDetails.Split()
         ' An unmatched code returns "". Split on "" yields a single empty element, so callers
-        ' taking index 0 get an empty name, and callers taking index 1 get
-        ' IndexOutOfRangeException.
+        ' taking the first or the last element get an empty name.
         Return TableDetails
     End Function
     <Route("Api/Get_BaseDocumentDetails")>
@@ -1085,9 +1084,8 @@ Public Class GARROLIN_GetController
         command = New SqlCommand("GARROLIN_SP_Get_BaseDocumentItemDetails")
         command.CommandType = CommandType.StoredProcedure
         command.Parameters.AddWithValue("@RefID", xssProtection(RefID))
-        ' Index 1 is the detail table. This line needs a known ObjectCode, because an unmatched
-        ' code leaves no second element to read.
-        command.Parameters.AddWithValue("@TableName", xssProtection(GetSAPTableName(ObjectCode).Split(";")(1).Trim()))
+        ' The last element is the detail table; an unmatched code gives an empty name.
+        command.Parameters.AddWithValue("@TableName", xssProtection(GetSAPTableName(ObjectCode).Split(";").Last().Trim()))
         command.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
         dtTable = Process_API(command, Entity)
         Return Request.CreateResponse(HttpStatusCode.OK, dtTable)

@@ -50,11 +50,13 @@ Partial Public Class GARROLIN_PostController
                 ' may not have an input greater than its batch quantity. The first failing item
                 ' stops the call.
                 If ((item.BatchQuantity <> item.InputQuantity) And item.Status = "Y") Then
+                    oCompany.Disconnect()
                     dtError = getErrorTable("-2222", " Batch [" & item.BatchNo.ToString() & "] Qty missmatched.")
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
                 End If
                 If ((item.BatchQuantity < item.InputQuantity) And item.Status = "N") Then
+                    oCompany.Disconnect()
                     dtError = getErrorTable("-2222", " Batch [" & item.BatchNo.ToString() & "] against input qty is more.")
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
@@ -150,7 +152,8 @@ Partial Public Class GARROLIN_PostController
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         cntr = 0
-                        dtSORreturnItems = dtReturnItem.Select("Status='N' And DODocEntry='" & recRet.DODocEntry & "'").CopyToDataTable()
+                        ' One row per delivery line: its batch rows are all added to that one line below.
+                        dtSORreturnItems = dtReturnItem.Select("Status='N' And DODocEntry='" & recRet.DODocEntry & "'").GroupBy(Function(r) r("DOLineNum").ToString()).Select(Function(g) g.First()).CopyToDataTable()
                         Do While dtSORreturnItems.Rows.Count > cntr
                             oRetQuery.Lines.BaseEntry = xssProtection(dtSORreturnItems.Rows(cntr)("DODocEntry").ToString())
                             oRetQuery.Lines.BaseLine = xssProtection(dtSORreturnItems.Rows(cntr)("DOLineNum").ToString())
@@ -191,8 +194,7 @@ Partial Public Class GARROLIN_PostController
                             ' above is replaced by the last error's text.
                             oCompany.GetLastError(nErrCode, errMsg)
 
-                            ' This is guarded by InTransaction because after the first commit in
-                            ' this loop there is no open transaction left to roll back.
+                            ' The rollback undoes the returns of every delivery added so far.
                             If oCompany.InTransaction Then
                                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
@@ -201,23 +203,22 @@ Partial Public Class GARROLIN_PostController
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
 
-                        ' The commit happens inside the loop, after each return document. Returns
-                        ' already committed for earlier deliveries stay in place if a later
-                        ' delivery fails.
-                        oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-
-                        ' The sales order is marked "CA" once per delivery group, after that
-                        ' group's return has been committed.
-                        sqlCmd = New SqlCommand("GARROLIN_SP_Post_UpdateORDRStatus")
-                        sqlCmd.CommandType = CommandType.StoredProcedure
-                        sqlCmd.Parameters.AddWithValue("@SODocEntry", xssProtection(ReturnDetails.SODocEntry))
-                        sqlCmd.Parameters.AddWithValue("@STATUS", "CA")
-                        dtOutput = DBSQL.getValueFromSP(sqlCmd, Entity)
                     Next
+                    ' The commit comes after the loop, so the returns of all deliveries are kept
+                    ' together or not at all.
+                    oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+
+                    ' The sales order is marked "CA" once its returns have been committed.
+                    sqlCmd = New SqlCommand("GARROLIN_SP_Post_UpdateORDRStatus")
+                    sqlCmd.CommandType = CommandType.StoredProcedure
+                    sqlCmd.Parameters.AddWithValue("@SODocEntry", xssProtection(ReturnDetails.SODocEntry))
+                    sqlCmd.Parameters.AddWithValue("@STATUS", "CA")
+                    dtOutput = DBSQL.getValueFromSP(sqlCmd, Entity)
 
                 End If
                 ' Success is also returned when there are no Status 'N' rows and no return
                 ' document was created.
+                oCompany.Disconnect()
                 dtError = getErrorTable("-0000", "QC checked successfully. ")
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
@@ -310,6 +311,7 @@ Partial Public Class GARROLIN_PostController
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
+                        oCompany.Disconnect()
 
                         dtError = getErrorTable("-2222", "Series not found.")
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -345,6 +347,7 @@ Partial Public Class GARROLIN_PostController
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
+                        oCompany.Disconnect()
 
                         dtError = getErrorTable("-2222", errMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)

@@ -30,10 +30,12 @@ Namespace Controllers
                     Dim docDueDate As String = xssProtection(OrderDetails.DeliveryDate)
 
                     If docDate = "" Then
+                        Company.Disconnect()
                         dtError = getErrorTable("-2222", "Document Date is blank. ")
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                     If docDueDate = "" Then
+                        Company.Disconnect()
                         dtError = getErrorTable("-2222", "Delivery Date is blank. ")
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
@@ -87,6 +89,8 @@ Namespace Controllers
 
                         If dt.Rows.Count > 0 Then
                             RetMessage = dt.Rows(0).Item("RetMessage")
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                            Company.Disconnect()
                             dtError = getErrorTable("-2222", RetMessage)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -128,6 +132,7 @@ Namespace Controllers
                                 Company.GetLastError(abslEntry, ErrMsg)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oAttachments)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                                Company.Disconnect()
                                 dtError = getErrorTable("-2222", ErrMsg)
                                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                             Else
@@ -162,6 +167,7 @@ Namespace Controllers
                         cm3.Parameters.AddWithValue("@XML_Object", GetXML(OrderDetails.Items))
                         Process_API(cm3, Entity)
                         If DeleteItemDetails(OrderDetails.RefId, RetMessage) = False Then
+                            Company.Disconnect()
                             dtError = getErrorTable("-2222", RetMessage)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If

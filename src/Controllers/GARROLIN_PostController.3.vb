@@ -132,6 +132,7 @@ Namespace Controllers
                                 company.GetLastError(lRetCode1, stEr)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(attachment)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+                                company.Disconnect()
                                 dtError = getErrorTable("-2222", stEr)
                                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                             End If
@@ -169,10 +170,18 @@ Namespace Controllers
                         Dim refID As String = ""
 
                         If Post_IncomingPayment(DocEntry, company, errMsg, SAPbobsCOM.BoObjectTypes.oDownPayments) = False Then
+                            If company.InTransaction = True Then
+                                company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            If company.Connected = True Then company.Disconnect()
                             dtError = getErrorTable("-2222", errMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         If DeleteItemDetails(ARDownPaymentInv.RefId, refID) = False Then
+                            If company.InTransaction = True Then
+                                company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            If company.Connected = True Then company.Disconnect()
                             dtError = getErrorTable("-2222", refID)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If

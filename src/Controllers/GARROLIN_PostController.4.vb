@@ -120,6 +120,10 @@ Partial Public Class GARROLIN_PostController
                             G_DI_Company.GetLastError(ADRet, attachErrMsg)
                             Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
                             Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            If G_DI_Company.InTransaction Then
+                                G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            G_DI_Company.Disconnect()
                             dtError = getErrorTable("-2222", attachErrMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -185,6 +189,10 @@ Partial Public Class GARROLIN_PostController
 
                     Dim deleteError As String = ""
                     If Not DeleteItemDetails(InvoiceDetails.RefId, deleteError) Then
+                        If G_DI_Company.InTransaction Then
+                            G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                        End If
+                        If G_DI_Company.Connected Then G_DI_Company.Disconnect()
                         dtError = getErrorTable("-2222", deleteError)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
@@ -305,6 +313,7 @@ Partial Public Class GARROLIN_PostController
                             G_DI_Company.GetLastError(ADRet, attachErrMsg)
                             Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
                             Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            G_DI_Company.Disconnect()
                             dtError = getErrorTable("-2222", attachErrMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -342,11 +351,19 @@ Partial Public Class GARROLIN_PostController
 
                     Dim deleteError As String = ""
                     If Not Post_IncomingPayment(DocEntry, G_DI_Company, ErrMsg) Then
+                        If G_DI_Company.InTransaction Then
+                            G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                        End If
+                        If G_DI_Company.Connected Then G_DI_Company.Disconnect()
                         dtError = getErrorTable("-2222", ErrMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
 
                     If Not DeleteItemDetails(InvoiceDetails.RefId, deleteError) Then
+                        If G_DI_Company.InTransaction Then
+                            G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                        End If
+                        If G_DI_Company.Connected Then G_DI_Company.Disconnect()
                         dtError = getErrorTable("-2222", deleteError)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
@@ -430,7 +447,7 @@ Partial Public Class GARROLIN_PostController
 
                     Pick_List_DI_Document_Lines.BaseObjectType = "17"
                     Pick_List_DI_Document_Lines.OrderEntry = OrderDocEntry
-                    Pick_List_DI_Document_Lines.OrderRowID = j
+                    Pick_List_DI_Document_Lines.OrderRowID = Sales_Order_DI_Document_Lines.LineNum
                     Pick_List_DI_Document_Lines.ReleasedQuantity = Sales_Order_DI_Document_Lines.Quantity
 
                 Next

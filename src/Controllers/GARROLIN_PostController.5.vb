@@ -123,6 +123,7 @@ Partial Public Class GARROLIN_PostController
                 If G_DI_Company.InTransaction = True Then
                     G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                 End If
+                If G_DI_Company.Connected = True Then G_DI_Company.Disconnect()
 
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End If
@@ -220,7 +221,7 @@ Partial Public Class GARROLIN_PostController
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End If
         Catch ex As Exception
-            If G_DI_Company.InTransaction = True Then
+            If G_DI_Company IsNot Nothing AndAlso G_DI_Company.InTransaction = True Then
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             End If
             Try
@@ -257,15 +258,14 @@ Partial Public Class GARROLIN_PostController
 
             'Connection with MD Table
             GenService = G_DI_Company.GetCompanyService().GetGeneralService("GARROLIN_UDO_MD_ROLEMSTR")
-            oGeneralData = GenService.GetDataInterface(SAPbobsCOM.GeneralServiceDataInterfaces.gsGeneralData)
 
             For Each Item In RoleDetails.Items
                 'Set Header
+                oGeneralData = GenService.GetDataInterface(SAPbobsCOM.GeneralServiceDataInterfaces.gsGeneralData)
                 oGeneralData.SetProperty("Code", xssProtection(Item.RoleCode))
                 oGeneralData.SetProperty("Name", xssProtection(Item.RoleName))
+                GenService.Add(oGeneralData)
             Next
-
-            GenService.Add(oGeneralData)
 
             G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
 
@@ -381,7 +381,7 @@ Partial Public Class GARROLIN_PostController
 
             For Each Item In RoleDetails.Items
 
-                MenuCode = Item.MenuCode
+                MenuCode += IIf(MenuCode <> "", ";", "") + xssProtection(Item.MenuCode)
 
             Next
 
@@ -389,7 +389,7 @@ Partial Public Class GARROLIN_PostController
             Dim cmd As New SqlCommand("GARROLIN_SP_Post_DeleteRoleDetails")
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.AddWithValue("@RoleCode", xssProtection(RoleDetails.RoleCode))
-            cmd.Parameters.AddWithValue("@MenuCode", xssProtection(MenuCode))
+            cmd.Parameters.AddWithValue("@MenuCode", MenuCode)
             Return Request.CreateResponse(HttpStatusCode.OK, Process_API(cmd, Entity))
 
         Catch ex As Exception

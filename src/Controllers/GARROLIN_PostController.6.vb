@@ -211,6 +211,10 @@ Partial Public Class GARROLIN_PostController
                     SalesOrderNo = oCompany.GetLastErrorDescription
                     oCompany.GetLastError(lErrCode, SalesOrderNo)
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(GeneralService_ShopPick)
+                    If oCompany.InTransaction = True Then
+                        oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    End If
+                    oCompany.Disconnect()
                     dtError = getErrorTable("-2222", SalesOrderNo)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
@@ -239,7 +243,7 @@ Partial Public Class GARROLIN_PostController
 
 
         Catch ex As Exception
-            If oCompany.InTransaction = True Then
+            If oCompany IsNot Nothing AndAlso oCompany.InTransaction = True Then
                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             End If
             Try
@@ -376,6 +380,7 @@ Partial Public Class GARROLIN_PostController
             Else
                 dtError = getErrorTable("-2222", JSONstring)
             End If
+            oCompany.Disconnect()
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
         Catch ex As Exception
@@ -463,6 +468,8 @@ Partial Public Class GARROLIN_PostController
         Catch ex As Exception
             dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
+        Finally
+            oCompany.Disconnect()
         End Try
     End Function
 

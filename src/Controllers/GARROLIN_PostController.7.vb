@@ -286,10 +286,14 @@ Partial Public Class GARROLIN_PostController
 
             Dim dataStream1 As Stream = req.GetResponse().GetResponseStream()
             Dim reader As New StreamReader(dataStream1)
-            Dim responseFromServer As String = reader.ReadToEnd()
-            Dim doc1 = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(responseFromServer)
-            reader.Close()
-            dataStream1.Close()
+            Dim doc1 As Xml.XmlDocument
+            Try
+                Dim responseFromServer As String = reader.ReadToEnd()
+                doc1 = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(responseFromServer)
+            Finally
+                reader.Close()
+                dataStream1.Close()
+            End Try
             If doc1.SelectSingleNode("//Status").InnerText = "ACT" Then
                 Status = doc1.SelectSingleNode("//Status").InnerText
                 AckNo = doc1.SelectSingleNode("//AckNo").InnerText
@@ -330,8 +334,8 @@ Partial Public Class GARROLIN_PostController
 
                 If Not doc1.SelectSingleNode("//ErrorMessage") Is Nothing Then
                     errMessage = doc1.SelectSingleNode("//ErrorMessage").InnerText & " " & info
-                ElseIf Not doc1.SelectSingleNode("//ErrorMessage") Is Nothing Then
-                    errMessage = doc1.SelectSingleNode("//ErrorMessage").InnerText & " " & info
+                ElseIf Not doc1.SelectSingleNode("//ErrorCode") Is Nothing Then
+                    errMessage = doc1.SelectSingleNode("//ErrorCode").InnerText & " " & info
                 End If
                 Return False
             End If

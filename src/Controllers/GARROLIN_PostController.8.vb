@@ -39,17 +39,21 @@ Namespace Controllers
             Dim webresponse = req.GetResponse()
             Dim stm As Stream = webresponse.GetResponseStream()
             Dim sr As New StreamReader(stm)
-            ' Without a root name, Newtonsoft needs the JSON to have exactly one root property,
-            ' otherwise it throws.
-            Dim Irndoc As XmlNode = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(sr.ReadToEnd)
-            ' The "data" node carries JSON as text, so it is parsed a second time under the root
-            ' "ResponseData". Later lookups use "//", so they work with either shape.
-            If Irndoc.SelectSingleNode("//data") IsNot Nothing Then
-                Irndoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(Irndoc.SelectSingleNode("//data").InnerText, "ResponseData")
-            End If
-
-            sr.Close()
-            stm.Close()
+            Dim Irndoc As XmlNode
+            Try
+                ' Without a root name, Newtonsoft needs the JSON to have exactly one root property,
+                ' otherwise it throws.
+                Irndoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(sr.ReadToEnd)
+                ' The "data" node carries JSON as text, so it is parsed a second time under the root
+                ' "ResponseData". Later lookups use "//", so they work with either shape.
+                If Irndoc.SelectSingleNode("//data") IsNot Nothing Then
+                    Irndoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(Irndoc.SelectSingleNode("//data").InnerText, "ResponseData")
+                End If
+            Finally
+                sr.Close()
+                stm.Close()
+                webresponse.Close()
+            End Try
             ' These nodes are required. A missing node makes SelectSingleNode return Nothing, and
             ' the resulting exception reaches the caller.
             Status = Irndoc.SelectSingleNode("//Status").InnerText
@@ -177,6 +181,10 @@ Namespace Controllers
                         ' The cart rows for RefId are deleted before the commit, so the commit
                         ' happens only once the cleanup has succeeded.
                         If DeleteItemDetails(CreditMemoDetails.RefId, errMsg2) = False Then
+                            If oCompany.InTransaction Then
+                                oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            oCompany.Disconnect()
                             dtError = getErrorTable("-2222", errMsg2)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -322,6 +330,10 @@ Namespace Controllers
                         ' removed within the same open SAP transaction, but this SQL deletion
                         ' itself is not part of it.
                         If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodReceipt", errMsg2) = False Then
+                            If oCompany.InTransaction Then
+                                oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            oCompany.Disconnect()
                             dtError = getErrorTable("-2222", errMsg2)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -392,6 +404,10 @@ Namespace Controllers
                         newObjectKey = oCompany.GetNewObjectKey.Trim.ToString
                         Dim errMsg2 As String = ""
                         If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodIssue", errMsg2) = False Then
+                            If oCompany.InTransaction Then
+                                oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                            End If
+                            oCompany.Disconnect()
                             dtError = getErrorTable("-2222", errMsg2)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If

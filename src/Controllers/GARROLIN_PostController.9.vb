@@ -45,6 +45,9 @@ Partial Public Class GARROLIN_PostController
                         If G_DI_Company.InTransaction = True Then
                             G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
+                        G_DI_Company.Disconnect()
+                        dtError = getErrorTable("-2222", errMsg)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                     Dim erMsg As String = ""
                     If Not PostApprovalForDocuments(G_DI_Company, UserId, CardCode, Lrow.PriceListNumber, "", "4", erMsg) Then
@@ -57,6 +60,7 @@ Partial Public Class GARROLIN_PostController
             If G_DI_Company.InTransaction = True Then
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
             End If
+            G_DI_Company.Disconnect()
 
             dtError = getErrorTable("-0000", "Price List change request done successfully.")
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -65,6 +69,7 @@ Partial Public Class GARROLIN_PostController
             If G_DI_Company.InTransaction = True Then
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             End If
+            If G_DI_Company.Connected = True Then G_DI_Company.Disconnect()
 
             dtError = getErrorTable("-2222", ex.Message.ToString())
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -106,12 +111,16 @@ Partial Public Class GARROLIN_PostController
                         If G_DI_Company.InTransaction = True Then
                             G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
+                        G_DI_Company.Disconnect()
+                        dtError = getErrorTable("-2222", errMsg)
+                        Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                 End If
             Next
             If G_DI_Company.InTransaction = True Then
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
             End If
+            G_DI_Company.Disconnect()
 
             dtError = getErrorTable("-0000", "Price List approved successfully.")
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -120,6 +129,7 @@ Partial Public Class GARROLIN_PostController
             If G_DI_Company.InTransaction = True Then
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             End If
+            If G_DI_Company.Connected = True Then G_DI_Company.Disconnect()
 
             dtError = getErrorTable("-2222", ex.Message.ToString())
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -185,7 +195,7 @@ Partial Public Class GARROLIN_PostController
                         INNER JOIN [@GARROLIN_MR_APRVER] B ON A.Code =B.Code  
                         INNER JOIN [@GARROLIN_MD_USRMSTR] C ON C.Code =B.U_USERID  
                         INNER JOIN [@GARROLIN_MD_APRVTMP] D ON D.Code =A.Code AND D.U_ACTIVE='Y'  
-                    WHERE A.U_USERID ='" & Replace(UserId, "'", "''") & "'    
+                    WHERE A.U_USERID ='" & Replace(UserId, "'", "''") & "' And D.U_ObjCode='" & Replace(ObjTyp, "'", "''") & "'
                     ORDER BY D.Code,CAST(U_STAGE AS Integer) "
         Dim jRs As SAPbobsCOM.Recordset
         jRs = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)

@@ -79,6 +79,7 @@ Partial Public Class GARROLIN_PostController
             oBP = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
             If oBP.GetByKey(CardCode) = False Then
                 erMessage = "BP not Found"
+                Return False
             End If
             Dim BuilToNumber As Integer = 0
             Dim ShipToNumber As Integer = 0
@@ -236,9 +237,11 @@ Partial Public Class GARROLIN_PostController
                 Dim DocDate As String = xssProtection(OrderDetails.DocumentDate)
                 Dim DeliveryDate As String = xssProtection(OrderDetails.DeliveryDate)
                 If DocDate = "" Then
+                    G_DI_Company.Disconnect()
                     dtError = Mod_Main.getErrorTable("-2222", "Document Date is blank. ")
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 ElseIf DeliveryDate = "" Then
+                    G_DI_Company.Disconnect()
                     dtError = Mod_Main.getErrorTable("-2222", "Delivery Date is blank. ")
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
@@ -301,6 +304,8 @@ Partial Public Class GARROLIN_PostController
                     Dim errorMSG As String = ""
                     If oDTQty.Rows.Count > 0 Then
                         errorMSG = oDTQty.Rows(0)("RetMessage")
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
+                        G_DI_Company.Disconnect()
                         dtError = Mod_Main.getErrorTable("-2222", errorMSG)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
@@ -341,6 +346,7 @@ Partial Public Class GARROLIN_PostController
                             G_DI_Company.GetLastError(lRetCode, errorMSG)
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(oatc)
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
+                            G_DI_Company.Disconnect()
                             dtError = Mod_Main.getErrorTable("-2222", errorMSG)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
@@ -371,6 +377,7 @@ Partial Public Class GARROLIN_PostController
                 Dim errorMsgg As String = ""
                 Dim DeleteItemDetailRes As Boolean = DeleteItemDetails(OrderDetails.RefId, errorMsgg)
                 If DeleteItemDetailRes = False Then
+                    G_DI_Company.Disconnect()
                     dtError = Mod_Main.getErrorTable("-2222", errorMsgg)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If

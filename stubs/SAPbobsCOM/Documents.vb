@@ -281,6 +281,7 @@ Namespace SAPbobsCOM
 
     Public Class Document_Lines
         Inherits LineCollection
+        Public Property LineNum As Integer
         Public Property ItemCode As String
         Public Property WarehouseCode As String
         Public Property Quantity As Double

@@ -75,13 +75,14 @@ Public Class CartTests
 
     <Fact>
     Public Sub DeleteRoleDetails()
-        ' A role of its own with two menus, made as the portal does.
+        ' A role of its own with three menus, made as the portal does.
         Answer(Post("/Api/Post_SaveRoleMaster", New With {.Items = {New With {.RoleCode = "CARTROLE", .RoleName = "Cart tests"}}}), "-0000")
-        Dim menus = {New With {.MenuCode = "SO", .MenuName = "Sales Order", .Access = "F"}, New With {.MenuCode = "PL", .MenuName = "Price List", .Access = "R"}}
+        Dim menus = {New With {.MenuCode = "SO", .MenuName = "Sales Order", .Access = "F"}, New With {.MenuCode = "PL", .MenuName = "Price List", .Access = "R"},
+                     New With {.MenuCode = "INV", .MenuName = "A/R Invoice", .Access = "R"}}
         Answer(Post("/Api/Post_SaveRoleDetails", New With {.RoleCode = "CARTROLE", .Items = menus}), "-0000")
 
-        Dim body = New With {.RoleCode = "CARTROLE", .Items = {New With {.MenuCode = "PL"}}}
-        Assert.Equal("Menu PL removed from role CARTROLE.", Answer(Post("/Api/Post_DeleteRoleDetails", body), "-0000"))
+        Dim body = New With {.RoleCode = "CARTROLE", .Items = {New With {.MenuCode = "PL"}, New With {.MenuCode = "INV"}}}
+        Assert.Equal("Menu PL;INV removed from role CARTROLE.", Answer(Post("/Api/Post_DeleteRoleDetails", body), "-0000"))
         Assert.Equal({"SO"}, Rows("SELECT U_FORMCODE FROM [@GARROLIN_MR_ROLEDTLS] WHERE Code = 'CARTROLE'"))
     End Sub
 

@@ -91,6 +91,10 @@ Public Class DocumentTests
         ' The payment applies the invoice's total, so the dealer's report shows nothing due on it.
         Dim report As JToken = GetTable("/Api/Get_Invoicewise_Report_FENDABEX").Single(Function(r) CInt(r("DocEntry")) = entry)
         Assert.Equal(0.0, CDbl(report("DueAmount")), 2)
+        ' A payment that cannot be posted (dealer2's branch has no receipt series) takes its invoice back.
+        Dim count As Object = Scalar("SELECT COUNT(*) FROM OINV")
+        Assert.Equal("Series not found", Answer(PostAs("dealer2", "dealer2pw", "/Api/Post_ARInvoiceWithIncomingPayment", Invoice("AR3", 1)), "-2222"))
+        Assert.Equal(count, Scalar("SELECT COUNT(*) FROM OINV"))
     End Sub
 
     <Fact>
@@ -182,6 +186,8 @@ Public Class DocumentTests
         Assert.Equal("2027-01-01", CStr(price("U_EFFDATE")))
         Assert.Equal("P", CStr(price("U_APPROVAL")))
         Assert.Equal("approver", CStr(Scalar("SELECT D.U_APRVUID FROM [@GARROLIN_DR_APRVD] D JOIN [@GARROLIN_DD_APRVH] H ON H.DocEntry=D.DocEntry WHERE H.U_TEMPCODE='[PLAPR]' AND H.U_DRFKEY='2'")))
+        ' The approvers are the price-list template's only, not those of admin's sales-order template.
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM [@GARROLIN_DR_APRVD] D JOIN [@GARROLIN_DD_APRVH] H ON H.DocEntry=D.DocEntry WHERE H.U_TEMPCODE='[PLAPR]' AND D.U_TEMPCODE<>'PLAPR'"))
         Answer(Post("/Api/Post_UpdatePriceListForApproval", change), "-0000")
         price = Query("SELECT Price, U_APPROVAL FROM ITM1 WHERE ItemCode='FG0002' AND PriceList=2").Rows(0)
         Assert.Equal(255.0, CDbl(price("Price")))
@@ -222,6 +228,27 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub ReturnFromDeliveryLinesAndTransaction()
+        ' Delivery 1's line rejected in two batches becomes one return line of its quantity, with both batches.
+        Dim rows As JArray = JArray.FromObject({Checked("1", "FG0001", "B-W-001", 6, 6, "N"), Checked("1", "FG0001", "B-W-002", 4, 4, "N")})
+        For Each row As JToken In rows
+            row("Quantity") = 10
+        Next
+        Dim request As JObject = JObject.FromObject(New With {.RefId = "QC3", .SODocEntry = "1", .Branch = "1", .CardCode = "C0001"})
+        request("Items") = rows
+        Assert.Equal("QC checked successfully. ", Answer(Post("/Api/PostReturnFromDelivery", request), "-0000"))
+        Dim entry As Long = CLng(Scalar("SELECT MAX(DocEntry) FROM ORDN"))
+        Assert.Equal({"0:10"}, Query("SELECT LineNum, Quantity FROM RDN1 WHERE DocEntry=@p0", entry).Rows.Cast(Of DataRow).Select(Function(r) r("LineNum") & ":" & r("Quantity")).ToArray())
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM IBT1 WHERE BaseType=16 AND BaseEntry=@p0", entry))
+        ' Returns of two deliveries are kept together or not at all: the second's line does not exist.
+        Dim failing As JObject = JObject.FromObject(New With {.RefId = "QC3", .SODocEntry = "1", .Branch = "1", .CardCode = "C0001",
+            .Items = {Checked("1", "FG0001", "B-W-001", 10, 10, "N"), Checked("2", "FG0003", "B-P-001", 2, 2, "N")}})
+        failing("Items")(1)("DOLineNum") = "9"
+        Assert.Contains("does not exist", Answer(Post("/Api/PostReturnFromDelivery", failing), "-2222"))
+        Assert.Equal(entry, CLng(Scalar("SELECT MAX(DocEntry) FROM ORDN")))
+    End Sub
+
+    <Fact>
     Public Sub ReturnFromDeliveryQuantityChecks()
         Dim accepted = New With {.RefId = "QC2", .SODocEntry = "1", .Branch = "1", .CardCode = "C0001", .Items = {Checked("1", "FG0001", "B-W-001", 10, 9, "Y")}}
         Assert.Equal(" Batch [B-W-001] Qty missmatched.", Answer(Post("/Api/PostReturnFromDelivery", accepted), "-2222"))
@@ -249,8 +276,8 @@ Public Class DocumentTests
         Assert.Equal("SHIP-GODOWN", CStr(Scalar("SELECT ShipToDef FROM OCRD WHERE CardCode='C0003'")))
     End Sub
 
-    Private Shared Function Cart(ByVal colour As String, ByVal tray As String) As Object
-        Return New With {.RefId = "CA1", .Items = {New With {.SalesOrderDocEntry = "1", .SalesOrderNo = "SO/1", .SalesOrderDate = "20261102",
+    Private Shared Function Cart(ByVal colour As String, ByVal tray As String, Optional ByVal order As String = "1") As Object
+        Return New With {.RefId = "CA1", .Items = {New With {.SalesOrderDocEntry = order, .SalesOrderNo = "SO/" & order, .SalesOrderDate = "20261102",
             .CardCode = "C0001", .CardName = "Sharma Traders", .TreyColorCode = colour, .TreyNo = tray, .Remarks = "rack 4", .Branch = "1"}}}
     End Function
 
@@ -259,6 +286,11 @@ Public Class DocumentTests
         Assert.Equal("Your Card Assignment. done successfully submitted.", Answer(Post("/Api/Post_SaveCardAssignment", Cart("RED", "T1")), "-0000"))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM PKL1 WHERE OrderEntry=1 AND AbsEntry=(SELECT MAX(AbsEntry) FROM OPKL)"))
         Assert.Equal("T1", CStr(Scalar("SELECT U_TREYNO FROM [@GARROLIN_DR_CARTASGD] WHERE DocEntry=(SELECT MAX(DocEntry) FROM [@GARROLIN_DD_CARTASGH])")))
+        ' An order whose first line was deleted keeps its line 1, and the pick list releases that line.
+        Dim entry As Integer = EntryOf("ORDR", Answer(Post("/Api/Post_SalesOrder", SalesOrder("CA2", Line("FG0001", 1, 250), Line("FG0003", 1, 900))), "-0000"))
+        Query("DELETE FROM RDR1 WHERE DocEntry=@p0 AND LineNum=0", entry)
+        Answer(Post("/Api/Post_SaveCardAssignment", Cart("RED", "T3", CStr(entry))), "-0000")
+        Assert.Equal(1L, Scalar("SELECT OrderLine FROM PKL1 WHERE OrderEntry=@p0", entry))
     End Sub
 
     <Fact>
@@ -282,8 +314,9 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub RoleMasterAndItsDetails()
-        Dim role = New With {.RefId = "RL1", .Items = {New With {.RoleCode = "SALES", .RoleName = "Sales team"}}}
+        Dim role = New With {.RefId = "RL1", .Items = {New With {.RoleCode = "SALES", .RoleName = "Sales team"}, New With {.RoleCode = "STORE", .RoleName = "Store team"}}}
         Assert.Equal("Role Added successfully.", Answer(Post("/Api/Post_SaveRoleMaster", role), "-0000"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM [@GARROLIN_MD_ROLEMSTR] WHERE Code IN ('SALES', 'STORE')"))
         Dim details = New With {.RefId = "RL1", .RoleCode = "SALES", .Items = {New With {.MenuCode = "SO", .MenuName = "Sales Order", .Access = "F"}}}
         Assert.Equal("Role list Added successfully.", Answer(Post("/Api/Post_SaveRoleDetails", details), "-0000"))
         Assert.Equal("F", CStr(Scalar("SELECT U_AUTHTYPE FROM [@GARROLIN_MR_ROLEDTLS] WHERE Code='SALES' AND U_FORMCODE='SO'")))

@@ -134,8 +134,9 @@ CREATE PROCEDURE GARROLIN_SP_DeleteProcessedBatch @RefId NVARCHAR(50) AS
 DELETE FROM [@GARROLIN_TEMP_BATCH] WHERE RefId = @RefId;
 GO
 
-CREATE PROCEDURE GARROLIN_SP_Post_DeleteRoleDetails @RoleCode NVARCHAR(50), @MenuCode NVARCHAR(50) AS
-DELETE FROM [@GARROLIN_MR_ROLEDTLS] WHERE Code = @RoleCode AND U_FORMCODE = @MenuCode;
+-- The role's menus whose codes are joined with ";" in @MenuCode.
+CREATE PROCEDURE GARROLIN_SP_Post_DeleteRoleDetails @RoleCode NVARCHAR(50), @MenuCode NVARCHAR(MAX) AS
+DELETE FROM [@GARROLIN_MR_ROLEDTLS] WHERE Code = @RoleCode AND instr(';' || @MenuCode || ';', ';' || U_FORMCODE || ';') > 0;
 SELECT CASE WHEN changes() > 0 THEN '-0000' ELSE '-2222' END AS ReturnCode,
  CASE WHEN changes() > 0 THEN 'Menu ' || @MenuCode || ' removed from role ' || @RoleCode || '.' ELSE 'Role ' || @RoleCode || ' has no menu ' || @MenuCode || '.' END AS ReturnMsg;
 GO
