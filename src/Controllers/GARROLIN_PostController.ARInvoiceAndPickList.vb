@@ -184,8 +184,8 @@ Partial Public Class GARROLIN_PostController
                 Else
 
                     Runtime.InteropServices.Marshal.ReleaseComObject(val)
-                    Dim DocType As String = G_DI_Company.GetNewObjectType().ToString().TrimEnd()
-                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+                    Dim DocType As String = G_DI_Company.GetNewObjectType().TrimEnd()
+                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim()
 
                     Dim deleteError As String = ""
                     If Not DeleteItemDetails(InvoiceDetails.RefId, deleteError) Then
@@ -229,7 +229,7 @@ Partial Public Class GARROLIN_PostController
             Catch ex1 As Exception
 
             End Try
-            dtError = getErrorTable("-2222", ex.Message.ToString)
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
         End Try
@@ -346,8 +346,8 @@ Partial Public Class GARROLIN_PostController
                 Else
 
                     Runtime.InteropServices.Marshal.ReleaseComObject(val)
-                    Dim DocType As String = G_DI_Company.GetNewObjectType().ToString().TrimEnd()
-                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+                    Dim DocType As String = G_DI_Company.GetNewObjectType().TrimEnd()
+                    Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim()
 
                     Dim deleteError As String = ""
                     If Not Post_IncomingPayment(DocEntry, G_DI_Company, ErrMsg) Then
@@ -402,7 +402,7 @@ Partial Public Class GARROLIN_PostController
             Catch ex1 As Exception
 
             End Try
-            dtError = getErrorTable("-2222", ex.Message.ToString)
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
         End Try
@@ -464,7 +464,7 @@ Partial Public Class GARROLIN_PostController
                     Return False
                 Else
 
-                    Dim Pick_List_Doc_Entry As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+                    Dim Pick_List_Doc_Entry As String = G_DI_Company.GetNewObjectKey().Trim()
 
                     Return True
                 End If
@@ -479,7 +479,7 @@ Partial Public Class GARROLIN_PostController
             Catch ex1 As Exception
 
             End Try
-            errorMessage = ex.Message.ToString
+            errorMessage = ex.Message
             Return False
 
         End Try

@@ -165,8 +165,8 @@ Namespace Controllers
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
-                        Dim DocumentType As String = company.GetNewObjectType.ToString.TrimEnd
-                        Dim DocEntry As String = company.GetNewObjectKey.Trim.ToString
+                        Dim DocumentType As String = company.GetNewObjectType.TrimEnd
+                        Dim DocEntry As String = company.GetNewObjectKey.Trim
                         Dim refID As String = ""
 
                         If Post_IncomingPayment(DocEntry, company, errMsg, SAPbobsCOM.BoObjectTypes.oDownPayments) = False Then
@@ -217,7 +217,7 @@ Namespace Controllers
                 Catch ex1 As Exception
 
                 End Try
-                dtError = getErrorTable("-2222", ex.Message.ToString)
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
 
@@ -326,8 +326,8 @@ Namespace Controllers
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
-                        Dim DocumentType As String = company.GetNewObjectType.ToString.TrimEnd
-                        Dim DocEntry As String = company.GetNewObjectKey.Trim.ToString
+                        Dim DocumentType As String = company.GetNewObjectType.TrimEnd
+                        Dim DocEntry As String = company.GetNewObjectKey.Trim
                         If company.InTransaction = True Then
                             company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                         End If
@@ -361,7 +361,7 @@ Namespace Controllers
                 Catch ex1 As Exception
 
                 End Try
-                dtError = getErrorTable("-2222", ex.Message.ToString)
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
 

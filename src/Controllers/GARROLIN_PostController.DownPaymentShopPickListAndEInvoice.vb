@@ -100,10 +100,10 @@ Partial Public Class GARROLIN_PostController
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 Else
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oDP)
-                    oCompany.GetNewObjectType().ToString().TrimEnd()
+                    oCompany.GetNewObjectType().TrimEnd()
                     ' GetNewObjectKey gives the key of the document just added, and that key is
                     ' what the message reports.
-                    Dim NewDocNo As String = oCompany.GetNewObjectKey().Trim().ToString()
+                    Dim NewDocNo As String = oCompany.GetNewObjectKey().Trim()
                     oCompany.Disconnect()
                     ErrMsg = "Your Bank Deposit No. " & NewDocNo & " successfully submitted."
                     dtError = getErrorTable("-0000", ErrMsg)
@@ -125,7 +125,7 @@ Partial Public Class GARROLIN_PostController
             End Try
             NewRow = dtTable.NewRow()
             NewRow("ReturnCode") = "-2222"
-            NewRow("ReturnMsg") = ex.Message.ToString()
+            NewRow("ReturnMsg") = ex.Message
             dtTable.Rows.Add(NewRow)
             Return Request.CreateResponse(HttpStatusCode.OK, dtTable)
         End Try
@@ -252,7 +252,7 @@ Partial Public Class GARROLIN_PostController
             End Try
             NewRow = dtTable.NewRow()
             NewRow("ReturnCode") = "-2222"
-            NewRow("ReturnMsg") = ex.Message.ToString()
+            NewRow("ReturnMsg") = ex.Message
             dtTable.Rows.Add(NewRow)
             Return Request.CreateResponse(HttpStatusCode.OK, dtTable)
         End Try
@@ -391,7 +391,7 @@ Partial Public Class GARROLIN_PostController
                 oCompany.Disconnect()
             Catch ex1 As Exception
             End Try
-            dtError = getErrorTable("-2222", ex.Message.ToString())
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function

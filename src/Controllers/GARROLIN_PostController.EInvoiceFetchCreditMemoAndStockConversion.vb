@@ -175,8 +175,8 @@ Namespace Controllers
                         Dim newObjectKey As String
                         ' GetNewObjectKey returns the DocEntry of the document just added. It is
                         ' mapped to the user-facing DocNum by the stored procedure below.
-                        newObjectType = oCompany.GetNewObjectType.ToString.TrimEnd
-                        newObjectKey = oCompany.GetNewObjectKey.Trim.ToString
+                        newObjectType = oCompany.GetNewObjectType.TrimEnd
+                        newObjectKey = oCompany.GetNewObjectKey.Trim
                         Dim errMsg2 As String = ""
                         ' The cart rows for RefId are deleted before the commit, so the commit
                         ' happens only once the cleanup has succeeded.
@@ -223,7 +223,7 @@ Namespace Controllers
                 Catch exx As Exception
 
                 End Try
-                dtError = getErrorTable("-2222", ex.Message.ToString())
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
         End Function
@@ -294,8 +294,8 @@ Namespace Controllers
                     ' The DocDate column is read as a yyyyMMdd string: characters 1-4 give the
                     ' year, 5-6 the month and 7-8 the day. A shorter or non-numeric value makes
                     ' the conversion throw.
-                    oGoodReceipt.DocDate = New DateTime(CType(Mid(SeriesCode, 1, 4), Integer), CType(Mid(SeriesCode, 5, 2), Integer), CType(Mid(SeriesCode, 7, 2), Integer))
-                    oGoodReceipt.DocDueDate = New DateTime(CType(Mid(SeriesCode, 1, 4), Integer), CType(Mid(SeriesCode, 5, 2), Integer), CType(Mid(SeriesCode, 7, 2), Integer))
+                    oGoodReceipt.DocDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
+                    oGoodReceipt.DocDueDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
                     oGoodReceipt.Comments = "DI: Good Receipt Stock Conversion"
                     Dim myDT As New DataTable
                     ' Each pass fills the current line and then Add opens a new one for the next
@@ -323,8 +323,8 @@ Namespace Controllers
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodReceipt)
                         Dim newObjectType As String
                         Dim newObjectKey As String
-                        newObjectType = oCompany.GetNewObjectType.ToString.TrimEnd
-                        newObjectKey = oCompany.GetNewObjectKey.Trim.ToString
+                        newObjectType = oCompany.GetNewObjectType.TrimEnd
+                        newObjectKey = oCompany.GetNewObjectKey.Trim
                         Dim errMsg2 As String = ""
                         ' Receipt cart rows are removed before the issue is attempted. They are
                         ' removed within the same open SAP transaction, but this SQL deletion
@@ -369,8 +369,8 @@ Namespace Controllers
                     oGoodIssue.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInventoryGenExit
                     oGoodIssue.BPL_IDAssignedToInvoice = xssProtection(1)
                     oGoodIssue.Series = Convert.ToInt64(xssProtection(dtTable.Rows(0).Item("Series").ToString))
-                    oGoodIssue.DocDate = New DateTime(CType(Mid(_SeriesCode, 1, 4), Integer), CType(Mid(_SeriesCode, 5, 2), Integer), CType(Mid(_SeriesCode, 7, 2), Integer))
-                    oGoodIssue.DocDueDate = New DateTime(CType(Mid(_SeriesCode, 1, 4), Integer), CType(Mid(_SeriesCode, 5, 2), Integer), CType(Mid(_SeriesCode, 7, 2), Integer))
+                    oGoodIssue.DocDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
+                    oGoodIssue.DocDueDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
                     oGoodIssue.Comments = "DI: Good Issue Stock Conversion"
                     ' The receipt's DocNum must contain a "/"; the text after the first "/"
                     ' becomes Reference2 of the issue, so "GR/125" gives "125". Without a "/" the
@@ -400,8 +400,8 @@ Namespace Controllers
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodIssue)
                         Dim newObjectType As String
                         Dim newObjectKey As String
-                        newObjectType = oCompany.GetNewObjectType.ToString.TrimEnd
-                        newObjectKey = oCompany.GetNewObjectKey.Trim.ToString
+                        newObjectType = oCompany.GetNewObjectType.TrimEnd
+                        newObjectKey = oCompany.GetNewObjectKey.Trim
                         Dim errMsg2 As String = ""
                         If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodIssue", errMsg2) = False Then
                             If oCompany.InTransaction Then
@@ -443,7 +443,7 @@ Namespace Controllers
                     oCompany.Disconnect()
                 Catch ioex As Exception
                 End Try
-                dtError = getErrorTable("-2222", ex.Message.ToString())
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
         End Function
@@ -459,7 +459,7 @@ Namespace Controllers
                 For Each itm As GARROLIN_MODEL_STOCK_CONVERSION_PROCESS_ITEMS In ItemDetails.Items
                     ' Item codes are joined with ";", so items A, B and C give "A;B;C". An empty
                     ' list sends an empty string.
-                    ItemCode = CType(ItemCode + (IIf(ItemCode <> "", ";", "") + xssProtection(itm.ItemCode)), String)
+                    ItemCode += IIf(ItemCode <> "", ";", "") + xssProtection(itm.ItemCode)
                 Next
                 Dim sqlCmd As New SqlCommand("GARROLIN_SP_Post_RemoveCartItemListForStockConversion")
                 sqlCmd.CommandType = CommandType.StoredProcedure

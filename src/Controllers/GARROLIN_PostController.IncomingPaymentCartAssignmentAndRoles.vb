@@ -47,7 +47,7 @@ Partial Public Class GARROLIN_PostController
                         errorMessage = "Failed to Add Incoming Payment for " & errorMessage
                         Return False
                     Else
-                        Dim RevPay As String = G_DI_Company.GetNewObjectKey().Trim().ToString()
+                        Dim RevPay As String = G_DI_Company.GetNewObjectKey().Trim()
                         Return True
                     End If
                 Else
@@ -63,7 +63,7 @@ Partial Public Class GARROLIN_PostController
                 G_DI_Company.Disconnect()
             Catch ex1 As Exception
             End Try
-            errorMessage = ex.Message.ToString()
+            errorMessage = ex.Message
             Return False
         End Try
     End Function
@@ -228,7 +228,7 @@ Partial Public Class GARROLIN_PostController
                 G_DI_Company.Disconnect()
             Catch ex1 As Exception
             End Try
-            dtError = getErrorTable("-2222", ex.Message.ToString())
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function
@@ -288,7 +288,7 @@ Partial Public Class GARROLIN_PostController
             End Try
             NewRow = dtTable.NewRow()
             NewRow("ReturnCode") = "-2222"
-            NewRow("ReturnMsg") = ex.Message.ToString
+            NewRow("ReturnMsg") = ex.Message
             dtTable.Rows.Add(NewRow)
             Return Request.CreateResponse(HttpStatusCode.OK, dtTable)
         End Try
@@ -358,7 +358,7 @@ Partial Public Class GARROLIN_PostController
             End Try
             NewRow = dtTable.NewRow()
             NewRow("ReturnCode") = "-2222"
-            NewRow("ReturnMsg") = ex.Message.ToString
+            NewRow("ReturnMsg") = ex.Message
             dtTable.Rows.Add(NewRow)
             Return Request.CreateResponse(HttpStatusCode.OK, dtTable)
         End Try

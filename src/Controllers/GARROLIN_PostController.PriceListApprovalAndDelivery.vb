@@ -71,7 +71,7 @@ Partial Public Class GARROLIN_PostController
             End If
             If G_DI_Company.Connected = True Then G_DI_Company.Disconnect()
 
-            dtError = getErrorTable("-2222", ex.Message.ToString())
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function
@@ -131,7 +131,7 @@ Partial Public Class GARROLIN_PostController
             End If
             If G_DI_Company.Connected = True Then G_DI_Company.Disconnect()
 
-            dtError = getErrorTable("-2222", ex.Message.ToString())
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function
@@ -361,7 +361,7 @@ Partial Public Class GARROLIN_PostController
                 If G_DI_Company.Connected = True Then
                     G_DI_Company.Disconnect()
                 End If
-                dtError = getErrorTable("-2222", ex.Message.ToString())
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
         Catch ex As Exception
@@ -371,7 +371,7 @@ Partial Public Class GARROLIN_PostController
                 End If
             Catch ex1 As Exception
             End Try
-            dtError = getErrorTable("-2222", ex.Message.ToString())
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
         Finally

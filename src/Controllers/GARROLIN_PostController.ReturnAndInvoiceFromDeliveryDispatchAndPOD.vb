@@ -229,7 +229,7 @@ Partial Public Class GARROLIN_PostController
                 If oCompany.Connected Then
                     oCompany.Disconnect()
                 End If
-                dtError = getErrorTable("-2222", ex.Message.ToString)
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
 
@@ -245,7 +245,7 @@ Partial Public Class GARROLIN_PostController
 
             End Try
 
-            dtError = getErrorTable("-2222", ex.Message.ToString)
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         Finally
             ' The item table is disposed on every exit path, including the early returns inside
@@ -355,9 +355,9 @@ Partial Public Class GARROLIN_PostController
 
                     ' GetNewObjectType and GetNewObjectKey refer to the invoice just added. They
                     ' are used to look up its DocNum for the reply.
-                    Dim oInv = oCompany.GetNewObjectType.ToString()
+                    Dim oInv = oCompany.GetNewObjectType
                     oInv = oInv.TrimEnd()
-                    Dim oDocKey = oCompany.GetNewObjectKey().Trim().ToString()
+                    Dim oDocKey = oCompany.GetNewObjectKey().Trim()
 
                     sqlCmdLoc = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
                     sqlCmdLoc.CommandType = CommandType.StoredProcedure
@@ -395,7 +395,7 @@ Partial Public Class GARROLIN_PostController
                 If oCompany.Connected Then
                     oCompany.Disconnect()
                 End If
-                dtError = getErrorTable("-2222", ex.Message.ToString)
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
         Catch ex As Exception
@@ -407,7 +407,7 @@ Partial Public Class GARROLIN_PostController
 
             End Try
 
-            dtError = getErrorTable("-2222", ex.Message.ToString)
+            dtError = getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function

@@ -40,39 +40,39 @@ Namespace Controllers
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
 
-                    Dim oSQ As Documents = DirectCast(Company.GetBusinessObject(BoObjectTypes.oOrders), Documents)
+                    Dim oSQ As Documents = Company.GetBusinessObject(BoObjectTypes.oOrders)
                     oSQ.DocObjectCode = BoObjectTypes.oOrders
 
                     oSQ.CardCode = OrderDetails.CardCode
-                    If OrderDetails.SalesExecutive.ToString().Trim() <> "" Then
+                    If OrderDetails.SalesExecutive.Trim() <> "" Then
                         oSQ.SalesPersonCode = OrderDetails.SalesExecutive
                     End If
 
                     oSQ.BPL_IDAssignedToInvoice = OrderDetails.Branch
                     oSQ.Series = Convert.ToInt16(OrderDetails.DocumentSeries)
-                    oSQ.DocDate = New DateTime(CInt(Mid(docDate, 1, 4)), CInt(Mid(docDate, 5, 2)), CInt(Mid(docDate, 7, 2)))
-                    oSQ.DocDueDate = New DateTime(CInt(Mid(docDueDate, 1, 4)), CInt(Mid(docDueDate, 5, 2)), CInt(Mid(docDueDate, 7, 2)))
+                    oSQ.DocDate = New DateTime(Mid(docDate, 1, 4), Mid(docDate, 5, 2), Mid(docDate, 7, 2))
+                    oSQ.DocDueDate = New DateTime(Mid(docDueDate, 1, 4), Mid(docDueDate, 5, 2), Mid(docDueDate, 7, 2))
                     oSQ.DocCurrency = OrderDetails.Currency
                     oSQ.NumAtCard = xssProtection(OrderDetails.ReferenceNo)
                     oSQ.UserFields.Fields.Item("U_ORD_CRTD").Value = "Y"
 
-                    If OrderDetails.ContactPerson.ToString().Trim() <> "" Then
+                    If OrderDetails.ContactPerson.Trim() <> "" Then
                         oSQ.ContactPersonCode = xssProtection(OrderDetails.ContactPerson)
                     End If
 
-                    If OrderDetails.PaymentTerm.ToString().Trim() <> "" Then
+                    If OrderDetails.PaymentTerm.Trim() <> "" Then
                         oSQ.GroupNumber = xssProtection(OrderDetails.PaymentTerm)
                     End If
 
-                    If OrderDetails.ShipToAddress.ToString().Trim() <> "" Then
+                    If OrderDetails.ShipToAddress.Trim() <> "" Then
                         oSQ.ShipToCode = xssProtection(OrderDetails.ShipToAddress)
                     End If
 
-                    If OrderDetails.BillToAddress.ToString().Trim() <> "" Then
+                    If OrderDetails.BillToAddress.Trim() <> "" Then
                         oSQ.PayToCode = xssProtection(OrderDetails.BillToAddress)
                     End If
 
-                    If OrderDetails.ShippingType.ToString().Trim() <> "" Then
+                    If OrderDetails.ShippingType.Trim() <> "" Then
                         oSQ.TransportationCode = xssProtection(OrderDetails.ShippingType)
                     End If
 
@@ -112,7 +112,7 @@ Namespace Controllers
                     If Not OrderDetails.Attachments Is Nothing Then
                         Dim attAdd As Boolean = False
                         Dim oAttachments As SAPbobsCOM.Attachments2
-                        oAttachments = DirectCast(Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
+                        oAttachments = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
                         For Each item As GARROLIN_MODEL_SALESORDER_ATCHMNTN_RALLEVIO In OrderDetails.Attachments
                             attAdd = True
                             oAttachments.Lines.SetCurrentLine(oAttachments.Lines.Count - 1)
@@ -157,9 +157,9 @@ Namespace Controllers
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
-                        Dim objtype As String = Company.GetNewObjectType().ToString.TrimEnd()
+                        Dim objtype As String = Company.GetNewObjectType().TrimEnd()
 
-                        Dim DocEntry As String = Company.GetNewObjectKey().Trim().ToString()
+                        Dim DocEntry As String = Company.GetNewObjectKey().Trim()
                         Dim RetMessage As String = ""
                         Dim cm3 As SqlCommand = New SqlCommand("GARROLIN_SP_Post_Sales_Order_SaveCartBatchItem")
                         cm3.CommandType = CommandType.StoredProcedure
@@ -197,7 +197,7 @@ Namespace Controllers
                     Company.Disconnect()
                 Catch exx As Exception
                 End Try
-                dtError = getErrorTable("-2222", ex.Message.ToString())
+                dtError = getErrorTable("-2222", ex.Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End Try
         End Function

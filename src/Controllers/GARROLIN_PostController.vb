@@ -143,7 +143,7 @@ Partial Public Class GARROLIN_PostController
                 Return True
             End If
         Catch ex As Exception
-            erMessage = ex.Message.ToString
+            erMessage = ex.Message
             Return False
         End Try
     End Function
@@ -249,7 +249,7 @@ Partial Public Class GARROLIN_PostController
                 oDoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oOrders
                 oDoc.CardCode = OrderDetails.CardCode
 
-                If OrderDetails.SalesExecutive.ToString.Trim <> "" Then
+                If OrderDetails.SalesExecutive.Trim <> "" Then
                     oDoc.SalesPersonCode = OrderDetails.SalesExecutive
                 End If
 
@@ -264,17 +264,17 @@ Partial Public Class GARROLIN_PostController
                     oDoc.UserFields.Fields.Item("U_Destination").Value = xssProtection(OrderDetails.Destination)
                 End If
 
-                If OrderDetails.ContactPerson.ToString.Trim <> "" Then
+                If OrderDetails.ContactPerson.Trim <> "" Then
                     oDoc.ContactPersonCode = xssProtection(OrderDetails.ContactPerson)
                 End If
 
-                If OrderDetails.PaymentTerm.ToString.Trim <> "" Then
+                If OrderDetails.PaymentTerm.Trim <> "" Then
                     oDoc.GroupNumber = xssProtection(OrderDetails.PaymentTerm)
                 End If
-                If OrderDetails.ShipToAddress.ToString.Trim <> "" Then
+                If OrderDetails.ShipToAddress.Trim <> "" Then
                     oDoc.ShipToCode = xssProtection(OrderDetails.ShipToAddress)
                 End If
-                If OrderDetails.BillToAddress.ToString.Trim <> "" Then
+                If OrderDetails.BillToAddress.Trim <> "" Then
                     oDoc.PayToCode = xssProtection(OrderDetails.BillToAddress)
                 End If
 
@@ -286,7 +286,7 @@ Partial Public Class GARROLIN_PostController
                     oDoc.UserFields.Fields.Item("U_TRANSNAME").Value = xssProtection(OrderDetails.Transporter)
                     oDoc.UserFields.Fields.Item("U_TRANSMD").Value = xssProtection(OrderDetails.ShippingType)
                 Else
-                    If OrderDetails.ShippingType.ToString.Trim <> "" Then
+                    If OrderDetails.ShippingType.Trim <> "" Then
                         oDoc.TransportationCode = xssProtection(OrderDetails.ShippingType)
                     End If
                     oDoc.UserFields.Fields.Item("U_TmsDtl").Value = xssProtection(OrderDetails.Transporter)
@@ -372,8 +372,8 @@ Partial Public Class GARROLIN_PostController
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
-                Dim LatestObjTyp As String = G_DI_Company.GetNewObjectType.ToString.TrimEnd
-                Dim LatestDocEntry As String = G_DI_Company.GetNewObjectKey.Trim.ToString
+                Dim LatestObjTyp As String = G_DI_Company.GetNewObjectType.TrimEnd
+                Dim LatestDocEntry As String = G_DI_Company.GetNewObjectKey.Trim
                 Dim errorMsgg As String = ""
                 Dim DeleteItemDetailRes As Boolean = DeleteItemDetails(OrderDetails.RefId, errorMsgg)
                 If DeleteItemDetailRes = False Then
@@ -406,7 +406,7 @@ Partial Public Class GARROLIN_PostController
             Catch ex1 As Exception
 
             End Try
-            dtError = Mod_Main.getErrorTable("-2222", ex.Message.ToString)
+            dtError = Mod_Main.getErrorTable("-2222", ex.Message)
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         End Try
     End Function
