@@ -39,16 +39,13 @@ Module eInvoice
                                  ByRef Irn As String, ByRef SignedInvoice As String, ByRef SignedQRCode As String, ByRef eWaybillno As String, ByRef eWaybillDate As Date,
                                  ByRef eWaybillValidTill As Date, ByRef info As String, ByRef errMessage As String) As Boolean
         Dim Cn As System.Net.WebRequest
-        Dim Rn As System.Net.WebResponse
         Dim Strm As System.IO.Stream
         Dim srTR As StreamReader
         Dim r As XmlNode
-        Dim pdata As String
         ' Each row returned becomes one ItemList entry. Header columns are read from the current
         ' row, which is the first one right after DoQuery. The query must return every column
         ' named below, since Fields.Item throws on a missing column.
         RSet.DoQuery(qStr_EINV)
-        Dim IRNNo As String
 
         If RSet.RecordCount > 0 Then
 
@@ -488,11 +485,9 @@ Module eInvoice
     Public Function eWaybillonIRN(ByRef rSet As SAPbobsCOM.Recordset, ByVal qStr_EINV As String, ByRef Status As String, ByRef AckNo As String, ByRef AckDt As DateTime, ByRef Irn As String, ByRef SignedInvoice As String, ByRef SignedQRCode As String, ByRef eWaybillno As String, ByRef eWaybillDate As Date, ByRef eWaybillValidTill As Date, ByRef info As String, ByRef errMessage As String) As Boolean
 
         Dim Cn As System.Net.WebRequest
-        Dim Rn As System.Net.WebResponse
         Dim Strm As System.IO.Stream
         Dim srTR As StreamReader
         Dim r As XmlNode
-        Dim pdata As String
         rSet.DoQuery(qStr_EINV)
 
         If rSet.RecordCount > 0 Then
@@ -654,11 +649,9 @@ Module eInvoice
     ''' </summary>
     Public Function CanceledeInvoiced(ByRef rSet As SAPbobsCOM.Recordset, ByVal qStr_EINV As String, ByVal IRN As String, ByRef CanDt As Date, ByRef errMessage As String) As Boolean
         Dim Cn As System.Net.WebRequest
-        Dim Rn As System.Net.WebResponse
         Dim Strm As System.IO.Stream
         Dim srTR As StreamReader
         Dim r As XmlNode
-        Dim pdata As String
         rSet.DoQuery(qStr_EINV)
 
         If rSet.RecordCount > 0 Then
@@ -743,11 +736,9 @@ Module eInvoice
     ''' </summary>
     Public Function CanceledeEWayBill(ByRef rSet As SAPbobsCOM.Recordset, ByVal qStr_EINV As String, ByRef CanDt As Date, ByRef errMessage As String) As Boolean
         Dim Cn As System.Net.WebRequest
-        Dim Rn As System.Net.WebResponse
         Dim Strm As System.IO.Stream
         Dim srTR As StreamReader
         Dim r As XmlNode
-        Dim pdata As String
         rSet.DoQuery(qStr_EINV)
 
         If rSet.RecordCount > 0 Then

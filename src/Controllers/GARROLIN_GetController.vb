@@ -1051,7 +1051,6 @@ Public Class GARROLIN_GetController
         ElseIf ObjectCode = EnumHeaderTables.ORRR Then
             TableDetails = "ORRR" & ";" & "RRR1"
         End If
-        Dim oTableSplit() = TableDetails.Split()
         ' An unmatched code returns "". Split on "" yields a single empty element, so callers
         ' taking the first or the last element get an empty name.
         Return TableDetails

@@ -8,8 +8,6 @@ Namespace Controllers
 Partial Public Class GARROLIN_PostController
     Inherits System.Web.Http.ApiController
 
-    ' Define Connection Parameters
-
     <Route("Api/Post_ARInvoice")>
     <HttpPost>
     Public Function Post_ARInvoice(InvoiceDetails As GARROLIN_MODEL_ARINVOICE_HEADER) As HttpResponseMessage
@@ -60,7 +58,7 @@ Partial Public Class GARROLIN_PostController
 
                 Dim TotalValue As Double = 0
                 Dim cnt As Integer = 0
-                Dim dts As Data.DataTable = New DataTable
+                Dim dts As DataTable
                 For Each Item As GARROLIN_MODEL_ARINVOICE_ITEMS In InvoiceDetails.Items
 
 
@@ -143,25 +141,23 @@ Partial Public Class GARROLIN_PostController
                 Dim ind As Integer
 
                 If dt.Rows.Count > 0 Then
-                    Dim drawCnt = 0
                     For ind = 0 To dt.Rows.Count - 1
 
                         If Not (TotalValue > 0) Then
                             Exit For
                         End If
                         With val.DownPaymentsToDraw
-                            .SetCurrentLine(drawCnt)
-                            .DocEntry = dt.Rows(drawCnt)("DocEntry")
-                            If CDbl(dt.Rows(drawCnt)("Balance")) >= TotalValue Then
+                            .SetCurrentLine(ind)
+                            .DocEntry = dt.Rows(ind)("DocEntry")
+                            If CDbl(dt.Rows(ind)("Balance")) >= TotalValue Then
                                 .AmountToDraw = TotalValue
-                                TotalValue -= TotalValue
+                                TotalValue = 0
                             Else
-                                TotalValue -= CDbl(dt.Rows(drawCnt)("Balance"))
-                                .AmountToDraw = dt.Rows(drawCnt)("Balance")
+                                TotalValue -= CDbl(dt.Rows(ind)("Balance"))
+                                .AmountToDraw = dt.Rows(ind)("Balance")
 
                             End If
                             .Add()
-                            drawCnt += 1
                         End With
                     Next
                 End If
@@ -170,9 +166,8 @@ Partial Public Class GARROLIN_PostController
                 Dim ErrMsg As String = ""
 
                 If RetCode <> 0 Then
-                    Dim lastErrMsg As String = G_DI_Company.GetLastErrorDescription
-                    G_DI_Company.GetLastError(RetCode, lastErrMsg)
-                    ErrMsg = lastErrMsg
+                    ErrMsg = G_DI_Company.GetLastErrorDescription
+                    G_DI_Company.GetLastError(RetCode, ErrMsg)
 
                     If G_DI_Company.InTransaction Then
                         G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -332,9 +327,8 @@ Partial Public Class GARROLIN_PostController
                 Dim ErrMsg As String = ""
 
                 If RetCode <> 0 Then
-                    Dim lastErrMsg As String = G_DI_Company.GetLastErrorDescription
-                    G_DI_Company.GetLastError(RetCode, lastErrMsg)
-                    ErrMsg = lastErrMsg
+                    ErrMsg = G_DI_Company.GetLastErrorDescription
+                    G_DI_Company.GetLastError(RetCode, ErrMsg)
 
                     If G_DI_Company.InTransaction Then
                         G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -463,9 +457,6 @@ Partial Public Class GARROLIN_PostController
                     errorMessage = "Failed to Add PickList. DI : " & DI_api_error_message
                     Return False
                 Else
-
-                    Dim Pick_List_Doc_Entry As String = G_DI_Company.GetNewObjectKey().Trim()
-
                     Return True
                 End If
 

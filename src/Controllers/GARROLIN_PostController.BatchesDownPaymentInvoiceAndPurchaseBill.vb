@@ -150,9 +150,8 @@ Namespace Controllers
                     Dim errMsg As String = ""
                     If (lRetCode <> 0) Then
 
-                        Dim stEr As String = company.GetLastErrorDescription()
-                        company.GetLastError(lRetCode, stEr)
-                        errMsg = stEr
+                        errMsg = company.GetLastErrorDescription()
+                        company.GetLastError(lRetCode, errMsg)
                         If company.InTransaction = True Then
                             company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
@@ -258,8 +257,8 @@ Namespace Controllers
                 Dim dtTab2 As DataTable = ds.Tables(2)
 
                 If dtSeries.Rows.Count > 0 Then
-                    Dim ARDocDate As String = xssProtection(dtHeader.Rows(0)("InvDate").ToString)
-                    Dim DocDate As String = xssProtection(dtSeries.Rows(0)("DocDate").ToString)
+                    Dim ARDocDate As String = xssProtection(dtHeader.Rows(0)("InvDate"))
+                    Dim DocDate As String = xssProtection(dtSeries.Rows(0)("DocDate"))
 
                     Dim oDocument As SAPbobsCOM.Documents
                     oDocument = company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseInvoices)
@@ -283,10 +282,10 @@ Namespace Controllers
                     If xssProtection(dtHeader.Rows(0)("ShippingType")) <> "" Then
                         oDocument.TransportationCode = xssProtection(dtHeader.Rows(0)("ShippingType"))
                     End If
-                    oDocument.Comments = "DI:Based On InvNo. " & xssProtection(dtHeader.Rows(0)("InvNo")) & " Dt. " & xssProtection(dtHeader.Rows(0)("InvDateDsp").ToString()) & ""
+                    oDocument.Comments = "DI:Based On InvNo. " & xssProtection(dtHeader.Rows(0)("InvNo")) & " Dt. " & xssProtection(dtHeader.Rows(0)("InvDateDsp"))
                     Dim lineNo As Integer = 0
                     Dim dr() As DataRow
-                    For i As Integer = 0 To dtTab1.Rows.Count - 1 Step +1
+                    For i As Integer = 0 To dtTab1.Rows.Count - 1
                         oDocument.Lines.ItemCode = xssProtection(dtTab1.Rows(i)("ItemCode"))
                         oDocument.Lines.WarehouseCode = xssProtection(dtTab1.Rows(i)("Whse"))
                         oDocument.Lines.Quantity = xssProtection(dtTab1.Rows(i)("Quantity"))
@@ -309,11 +308,9 @@ Namespace Controllers
 
                     lRetCode = oDocument.Add
 
-                    Dim errMsg As String = ""
                     If (lRetCode <> 0) Then
-                        Dim stEr As String = company.GetLastErrorDescription()
-                        company.GetLastError(lRetCode, stEr)
-                        errMsg = stEr
+                        Dim errMsg As String = company.GetLastErrorDescription()
+                        company.GetLastError(lRetCode, errMsg)
                         If company.InTransaction = True Then
                             company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If

@@ -86,13 +86,11 @@ Partial Public Class GARROLIN_PostController
                 Dim lRetCode As Integer
                 lRetCode = oDP.Add
                 Dim ErrMsg As String = ""
-                Dim sErrMsg As String
                 If lRetCode <> 0 Then
-                    sErrMsg = oCompany.GetLastErrorDescription
-                    ' GetLastError overwrites both lRetCode and sErrMsg, replacing the description
+                    ErrMsg = oCompany.GetLastErrorDescription
+                    ' GetLastError overwrites both lRetCode and ErrMsg, replacing the description
                     ' read on the previous line.
-                    oCompany.GetLastError(lRetCode, sErrMsg)
-                    ErrMsg = sErrMsg
+                    oCompany.GetLastError(lRetCode, ErrMsg)
                     ' The COM object is released before Disconnect on both outcomes.
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oDP)
                     oCompany.Disconnect()
@@ -100,7 +98,6 @@ Partial Public Class GARROLIN_PostController
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 Else
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oDP)
-                    oCompany.GetNewObjectType().TrimEnd()
                     ' GetNewObjectKey gives the key of the document just added, and that key is
                     ' what the message reports.
                     Dim NewDocNo As String = oCompany.GetNewObjectKey().Trim()
@@ -112,7 +109,6 @@ Partial Public Class GARROLIN_PostController
 
             Else
                 oCompany.Disconnect()
-                NewRow = dtTable.NewRow()
                 dtError = getErrorTable("-2222", "Series Not found.")
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End If
@@ -143,7 +139,6 @@ Partial Public Class GARROLIN_PostController
         Dim oCompany As SAPbobsCOM.Company = Nothing
         Dim lErrCode As Integer
         Dim SalesOrderNo As String = ""
-        Dim ht As New Hashtable
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
         Try
@@ -222,7 +217,6 @@ Partial Public Class GARROLIN_PostController
                 generalDataParam_ShopPick.SetProperty("DocEntry", generalData_resParams.GetProperty("DocEntry"))
                 GeneralData_ShopPick = GeneralService_ShopPick.GetByParams(generalDataParam_ShopPick)
                 Dim DocEntry_ShopPick As String = generalData_resParams.GetProperty("DocEntry").ToString()
-                Dim _keysArray As ICollection = ht.Keys
                 ' The commit happens only after the add returned a non-zero DocEntry.
                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                 If oCompany.Connected Then oCompany.Disconnect()
@@ -280,7 +274,6 @@ Partial Public Class GARROLIN_PostController
         Dim EwbDt As DateTime = Nothing
         Dim EwbValidTill As DateTime = Nothing
         Dim InvDocEntry As String = invoiceDetail.DocEntry
-        Dim ht As New Hashtable
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
         Try
@@ -416,7 +409,6 @@ Partial Public Class GARROLIN_PostController
         Dim EwbDt As DateTime = Nothing
         Dim EwbValidTill As DateTime = Nothing
         Dim InvDocEntry As String = EWayBill.DocEntry
-        Dim ht As New Hashtable
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
 

@@ -158,9 +158,8 @@ Namespace Controllers
                     errCode = oARCreditMemo.Add
                     Dim errMsg1 As String = ""
                     If errCode <> 0 Then
-                        Dim RetError = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, RetError)
-                        errMsg1 = RetError
+                        errMsg1 = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg1)
 
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -282,14 +281,13 @@ Namespace Controllers
                 End If
                 If dtTable.Rows.Count > 0 Then
 
-                    SeriesCode = ""
                     SeriesCode = dtTable.Rows(0).Item("DocDate").ToString
 
                     Dim oGoodReceipt As SAPbobsCOM.Documents
                     oGoodReceipt = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
                     oGoodReceipt.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInventoryGenEntry
                     ' Both documents are booked against branch 1, whatever the request contains.
-                    oGoodReceipt.BPL_IDAssignedToInvoice = xssProtection(1)
+                    oGoodReceipt.BPL_IDAssignedToInvoice = 1
                     oGoodReceipt.Series = Convert.ToInt64(xssProtection(dtTable.Rows(0).Item("Series").ToString))
                     ' The DocDate column is read as a yyyyMMdd string: characters 1-4 give the
                     ' year, 5-6 the month and 7-8 the day. A shorter or non-numeric value makes
@@ -297,7 +295,6 @@ Namespace Controllers
                     oGoodReceipt.DocDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
                     oGoodReceipt.DocDueDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
                     oGoodReceipt.Comments = "DI: Good Receipt Stock Conversion"
-                    Dim myDT As New DataTable
                     ' Each pass fills the current line and then Add opens a new one for the next
                     ' item.
                     For Each itm As GARROLIN_MODEL_STOCKCONVERSION_RECEIVE_ITEMS In StockDetails.ReceiptItems
@@ -307,11 +304,9 @@ Namespace Controllers
                         oGoodReceipt.Lines.Add()
                     Next
                     errCode = oGoodReceipt.Add
-                    errMsg1 = ""
                     If errCode <> 0 Then
-                        Dim RetError = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, RetError)
-                        errMsg1 = RetError
+                        errMsg1 = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg1)
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
@@ -362,12 +357,11 @@ Namespace Controllers
                 sqlCmd.Parameters.AddWithValue("@ObjType", "60")
                 dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
                 If dtTable.Rows.Count > 0 Then
-                    Dim _SeriesCode As String = ""
-                    _SeriesCode = dtTable.Rows(0).Item("DocDate").ToString
+                    Dim _SeriesCode As String = dtTable.Rows(0).Item("DocDate").ToString
                     Dim oGoodIssue As SAPbobsCOM.Documents
                     oGoodIssue = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenExit)
                     oGoodIssue.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInventoryGenExit
-                    oGoodIssue.BPL_IDAssignedToInvoice = xssProtection(1)
+                    oGoodIssue.BPL_IDAssignedToInvoice = 1
                     oGoodIssue.Series = Convert.ToInt64(xssProtection(dtTable.Rows(0).Item("Series").ToString))
                     oGoodIssue.DocDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
                     oGoodIssue.DocDueDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
@@ -383,11 +377,9 @@ Namespace Controllers
                         oGoodIssue.Lines.Add()
                     Next
                     errCode = oGoodIssue.Add
-                    errMsg1 = ""
                     If errCode <> 0 Then
-                        Dim RetError = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, RetError)
-                        errMsg1 = RetError
+                        errMsg1 = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg1)
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If

@@ -11,7 +11,6 @@ Partial Public Class GARROLIN_PostController
 #Region "Incoming Payment"
     Public Function Post_IncomingPayment(ByVal invDocEntry As String, ByRef G_DI_Company As SAPbobsCOM.Company, ByRef errorMessage As String, Optional ByVal invType As SAPbobsCOM.BoObjectTypes = SAPbobsCOM.BoObjectTypes.oInvoices) As Boolean
         Dim oPayment As SAPbobsCOM.Payments
-        oPayment = Nothing
         Dim ret As Integer
         Dim oARINV As SAPbobsCOM.Documents
         Try
@@ -34,9 +33,8 @@ Partial Public Class GARROLIN_PostController
                     oPayment.Invoices.Add()
                     ret = oPayment.Add()
                     If ret <> 0 Then
-                        Dim lastError As String = G_DI_Company.GetLastErrorDescription
-                        G_DI_Company.GetLastError(ret, lastError)
-                        errorMessage = lastError
+                        errorMessage = G_DI_Company.GetLastErrorDescription
+                        G_DI_Company.GetLastError(ret, errorMessage)
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oPayment)
                         If G_DI_Company.InTransaction Then
                             G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -47,7 +45,6 @@ Partial Public Class GARROLIN_PostController
                         errorMessage = "Failed to Add Incoming Payment for " & errorMessage
                         Return False
                     Else
-                        Dim RevPay As String = G_DI_Company.GetNewObjectKey().Trim()
                         Return True
                     End If
                 Else
@@ -105,8 +102,6 @@ Partial Public Class GARROLIN_PostController
 
             Dim success As Boolean = False
 
-            Dim arr As ICollection = dictLines.Keys
-
             For Each arrline In CartDetails.Items
 
                 If Post_PickList(CInt(arrline.SalesOrderDocEntry), G_DI_Company, ErrMsg) = False Then
@@ -144,7 +139,6 @@ Partial Public Class GARROLIN_PostController
                 Dim oGeneralParams As SAPbobsCOM.GeneralDataParams
                 Dim GeneralDataParams As SAPbobsCOM.GeneralDataParams
                 Dim oCompanyService As SAPbobsCOM.CompanyService
-                Dim GetID As String
 
                 oCompanyService = G_DI_Company.GetCompanyService()
 
@@ -190,8 +184,6 @@ Partial Public Class GARROLIN_PostController
                     GeneralDataParams = oGenService.GetDataInterface(SAPbobsCOM.GeneralServiceDataInterfaces.gsGeneralDataParams)
                     GeneralDataParams.SetProperty("DocEntry", oGeneralParams.GetProperty("DocEntry"))
                     oGeneralData = oGenService.GetByParams(GeneralDataParams)
-
-                    GetID = oGeneralParams.GetProperty("DocEntry").ToString()
 
 
                     G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
@@ -240,7 +232,6 @@ Partial Public Class GARROLIN_PostController
     Public Function Post_SaveRoleMaster(RoleDetails As GARROLIN_MODEL_ROLEMASTER_HEADER) As HttpResponseMessage
         'Create Object of the Base And Company.
         Dim G_DI_Company As SAPbobsCOM.Company = Nothing
-        'Service Objects
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
         Try
@@ -302,7 +293,6 @@ Partial Public Class GARROLIN_PostController
     Public Function Post_SaveRoleDetails(RoleDetails As GARROLIN_MODEL_ROLEDETAILS_HEADER) As HttpResponseMessage
         'Create Object of the Base And Company.
         Dim G_DI_Company As SAPbobsCOM.Company = Nothing
-        'Service Objects
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
         Try

@@ -22,13 +22,8 @@ Partial Public Class GARROLIN_PostController
             Dim oItems As SAPbobsCOM.Items = Nothing
             oItems = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)
             Dim ret As Short
-            ret = False
             For Each Lrow In PriceDetails.Items
                 oItems.GetByKey(Lrow.ItemCode)
-
-                Dim PLNo As Integer
-                PLNo = oItems.PriceList.PriceList
-                PLNo.ToString()
                 If oItems.GetByKey(Lrow.ItemCode) Then
                     oItems.PriceList.SetCurrentLine(Lrow.PriceListNumber - 1)
                     oItems.PriceList.UserFields.Fields.Item("U_NEWPRICE").Value = Lrow.NewPrice
@@ -88,13 +83,8 @@ Partial Public Class GARROLIN_PostController
             Dim oItems As SAPbobsCOM.Items = Nothing
             oItems = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)
             Dim ret As Short
-            ret = False
             For Each Lrow In PriceDetails.Items
                 oItems.GetByKey(Lrow.ItemCode)
-
-                Dim PLNo As Integer
-                PLNo = oItems.PriceList.PriceList
-                PLNo.ToString()
                 If oItems.GetByKey(Lrow.ItemCode) Then
                     oItems.PriceList.SetCurrentLine(Lrow.PriceListNumber - 1)
                     oItems.PriceList.Price = Lrow.NewPrice
@@ -222,7 +212,6 @@ Partial Public Class GARROLIN_PostController
     Public Function PostDelivery(<FromBody()> SODetials As GARROLIN_MODEL_SHOP_DELVERY_HEADER) As HttpResponseMessage
         Dim G_DI_Company As SAPbobsCOM.Company = Nothing
         Dim CashSalesHaveBP As New Hashtable
-        Dim delv As New DataTable
         Dim cmd As SqlCommand
         Try
 
@@ -275,7 +264,6 @@ Partial Public Class GARROLIN_PostController
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
 
-                        Dim TotalDocAmt As Double = 0  ''''''' Document Amount
                         Dim rSet_Batch As DataTable
                         Dim j As Integer = 0
                         Dim i As Integer = 0
@@ -297,7 +285,6 @@ Partial Public Class GARROLIN_PostController
                             oDeliveryNote.Lines.BaseLine = oRecSet1.Fields.Item("LINENUM").Value
                             oDeliveryNote.Lines.BaseType = 17
                             oDeliveryNote.Lines.Quantity = oRecSet1.Fields.Item("QUANTITY").Value
-                            TotalDocAmt = TotalDocAmt + oRecSet1.Fields.Item("TOTAL").Value
                             j = 0
                             While rSet_Batch.Rows.Count > j
                                 oDeliveryNote.Lines.BatchNumbers.SetCurrentLine(j)

@@ -9,9 +9,6 @@ Namespace Controllers
 Partial Public Class GARROLIN_PostController
     Inherits System.Web.Http.ApiController
 
-#Region "Variable Declaration"
-#End Region
-
 #Region "POST METHOD AREA"
 
 
@@ -67,7 +64,6 @@ Partial Public Class GARROLIN_PostController
                     Dim properties As System.Reflection.PropertyInfo() = item.[GetType]().GetProperties()
 
                     For Each prop As System.Reflection.PropertyInfo In properties
-                        Dim row As DataRow = dtReturnItem.NewRow()
                         If dtReturnItem.Rows.Count <= 0 Then
                             dtReturnItem.Columns.Add(New DataColumn(prop.Name, prop.PropertyType))
                         End If
@@ -112,19 +108,15 @@ Partial Public Class GARROLIN_PostController
             Try
                 aRows = dtReturnItem.Select("Status='N'")
                 If (aRows.Count() > 0) Then
-                    Dim dtFilterItems_SORET As New DataTable
                     ' Groups are built from the Status 'N' rows only, so every delivery grouped has
                     ' rows for the select below.
                     Dim groupQuery = From r In aRows
                                Group By DODocEntry = r.Field(Of String)("DODocEntry") Into g = Group
                                Select New With {DODocEntry}
-
-                    Dim returncmd1 = groupQuery
                     Dim dtSORreturnItems As DataTable
                     oCompany.StartTransaction()
                     Dim sSqlRET As String = ""
-                    Dim cntrQuery As Integer = 0
-                    For Each recRet In returncmd1
+                    For Each recRet In groupQuery
                         Dim oRetQuery As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oReturns)
                         ' This finds an unlocked numbering series for returns (object 16) in the
                         ' request's branch, within a posting period whose status is N or C and
@@ -268,7 +260,6 @@ Partial Public Class GARROLIN_PostController
         Dim oCompany As SAPbobsCOM.Company = Nothing
         Dim sCreatedDocList As String = ""
         Try
-            Dim dtOutput As New DataTable
             Dim ht As New Hashtable
             If (Authenticate(Request, CardCode, UserId, Entity, dtError) = False) Then
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -280,7 +271,6 @@ Partial Public Class GARROLIN_PostController
                 ' after the loop. Any failure rolls back all of them.
                 oCompany.StartTransaction()
                 Dim sSqlLoc As String = ""
-                Dim cntr As Integer = 0
                 For Each item In DelveryDetails.Items
                     Dim sqlCmdLoc As SqlCommand
                     sqlCmdLoc = New SqlCommand("GARROLIN_SP_Get_DeliveryListForAR")
@@ -321,7 +311,6 @@ Partial Public Class GARROLIN_PostController
                     ' only lines for that card code go on this invoice.
                     Dim aRows_ = dtDODetails.Select("CardCode='" & dtDODetails.Rows(0)("CardCode").ToString().Trim() & "'")
                     Do While aRows_.Length > cntrLine
-                        Dim oCardCode As String = aRows_(cntrLine)("CardCode")
                         oInvoice.Lines.BaseEntry = xssProtection(aRows_(cntrLine)("DODocEntry"))
                         oInvoice.Lines.BaseLine = xssProtection(aRows_(cntrLine)("DOLineNum"))
                         oInvoice.Lines.BaseType = 15
@@ -355,8 +344,7 @@ Partial Public Class GARROLIN_PostController
 
                     ' GetNewObjectType and GetNewObjectKey refer to the invoice just added. They
                     ' are used to look up its DocNum for the reply.
-                    Dim oInv = oCompany.GetNewObjectType
-                    oInv = oInv.TrimEnd()
+                    Dim oInv = oCompany.GetNewObjectType.TrimEnd()
                     Dim oDocKey = oCompany.GetNewObjectKey().Trim()
 
                     sqlCmdLoc = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
@@ -370,15 +358,13 @@ Partial Public Class GARROLIN_PostController
                         ' 102 give ",101,102" in the message.
                         sCreatedDocList = sCreatedDocList + "," + GetDocNumber.Rows(0)("DocNum")
                     End If
-                    cntr = cntr + 1
 
                 Next
                 ' The "IN" status updates run after the commit and outside the ERP transaction. If
                 ' one of them fails, the invoices stay created and the catch finds no transaction
                 ' to roll back.
                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-                Dim vals As ICollection = ht.Values
-                For Each element As Object In vals
+                For Each element As Object In ht.Values
                     Dim sqlCmd = New SqlCommand("GARROLIN_SP_Post_UpdateORDRStatus")
                     sqlCmd.CommandType = CommandType.StoredProcedure
                     sqlCmd.Parameters.AddWithValue("@SODocEntry", element)

@@ -85,13 +85,11 @@ Namespace Controllers
                         cmd.Parameters.AddWithValue("@WhsCode", xssProtection(item.Warehouse))
                         cmd.Parameters.AddWithValue("@Quantity", xssProtection(item.Quantity))
                         Dim dt As DataTable = DBSQL.getValueFromSP(cmd, Entity)
-                        Dim RetMessage As String = ""
 
                         If dt.Rows.Count > 0 Then
-                            RetMessage = dt.Rows(0).Item("RetMessage")
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
                             Company.Disconnect()
-                            dtError = getErrorTable("-2222", RetMessage)
+                            dtError = getErrorTable("-2222", dt.Rows(0).Item("RetMessage"))
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                     Next
@@ -111,8 +109,7 @@ Namespace Controllers
 
                     If Not OrderDetails.Attachments Is Nothing Then
                         Dim attAdd As Boolean = False
-                        Dim oAttachments As SAPbobsCOM.Attachments2
-                        oAttachments = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
+                        Dim oAttachments As SAPbobsCOM.Attachments2 = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
                         For Each item As GARROLIN_MODEL_SALESORDER_ATCHMNTN_RALLEVIO In OrderDetails.Attachments
                             attAdd = True
                             oAttachments.Lines.SetCurrentLine(oAttachments.Lines.Count - 1)
@@ -124,7 +121,7 @@ Namespace Controllers
                             oAttachments.Lines.Override = BoYesNoEnum.tYES
                             oAttachments.Lines.Add()
                         Next
-                        If Not attAdd = False Then
+                        If attAdd Then
                             Dim abslEntry As Integer = oAttachments.Add()
                             Dim atcabsEntry As String = ""
                             If abslEntry <> 0 Then
@@ -145,15 +142,13 @@ Namespace Controllers
                     End If
 
                     Dim RetCode As Integer = oSQ.Add()
-                    Dim ErrMessage As String = ""
                     If RetCode <> 0 Then
                         Dim ErrMsg As String = Company.GetLastErrorDescription()
                         Company.GetLastError(RetCode, ErrMsg)
-                        ErrMessage = ErrMsg
 
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
                         Company.Disconnect()
-                        dtError = getErrorTable("-2222", ErrMessage)
+                        dtError = getErrorTable("-2222", ErrMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)

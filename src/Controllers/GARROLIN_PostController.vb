@@ -37,18 +37,16 @@ Partial Public Class GARROLIN_PostController
     <Route("Api/Post_BP_ShipToAdress")>
     Public Function Post_BP_ShipToAdress(BPDetails As GARROLIN_MODEL_BP_HEADER) As HttpResponseMessage
         Dim G_DI_Company As SAPbobsCOM.Company = Nothing
-        Dim DI_Error As Integer
         Dim sErrMsg As String = ""
         If (Mod_Main.Authenticate(Request, CardCode, UserId, Entity, dtError) <> True) Then Return Request.CreateResponse(HttpStatusCode.OK, dtError)
         ConnectSAP(G_DI_Company, Entity)
         Dim DefaultYN As String = ""
         Dim BPCode As String = ""
-        Dim BP_Detail As String = ""
         Try
             G_DI_Company.StartTransaction()
             BPCode = BPDetails.BPCode
-            BP_Detail = BPDetails.Defalult
-            Dim blnResult As Boolean = BPUpdate(G_DI_Company, BPDetails, BPCode, BP_Detail, sErrMsg)
+            DefaultYN = BPDetails.Defalult
+            Dim blnResult As Boolean = BPUpdate(G_DI_Company, BPDetails, BPCode, DefaultYN, sErrMsg)
             If blnResult = False Then
                 If G_DI_Company.InTransaction = True Then
                     G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -81,8 +79,6 @@ Partial Public Class GARROLIN_PostController
                 erMessage = "BP not Found"
                 Return False
             End If
-            Dim BuilToNumber As Integer = 0
-            Dim ShipToNumber As Integer = 0
             Dim counter As Integer = 0
             Dim ShipToDefault As String = "N"
             Dim BilToDefault As String = "N"
@@ -131,12 +127,10 @@ Partial Public Class GARROLIN_PostController
                 oBP.ShipToDefault = ShipToDefault
             End If
 
-            lret = 0
             lret = oBP.Update()
             If lret <> 0 Then
-                Dim erDescr As String = G_DI_Company.GetLastErrorDescription
-                G_DI_Company.GetLastError(lret, erDescr)
-                erMessage = erDescr
+                erMessage = G_DI_Company.GetLastErrorDescription
+                G_DI_Company.GetLastError(lret, erMessage)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oBP)
                 Return False
             Else
@@ -155,8 +149,6 @@ Partial Public Class GARROLIN_PostController
             eInvoice.qStr = ""
             oBP = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
 
-            Dim BuilToNumber As Integer = 0
-            Dim ShipToNumber As Integer = 0
             Dim counter As Integer = 0
             Dim ShipToDefault As String = "N"
             Dim BilToDefault As String = "N"
@@ -200,13 +192,11 @@ Partial Public Class GARROLIN_PostController
 
             oBP.CardCode = NewBPCode
             G_DI_Company.StartTransaction()
-            Dim lret As Integer = 0
-            lret = oBP.Add()
+            Dim lret As Integer = oBP.Add()
 
             If lret <> 0 Then
-                Dim erDescr As String = G_DI_Company.GetLastErrorDescription
-                G_DI_Company.GetLastError(lret, erDescr)
-                erMessage = erDescr
+                erMessage = G_DI_Company.GetLastErrorDescription
+                G_DI_Company.GetLastError(lret, erMessage)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oBP)
                 Return False
             Else
@@ -301,12 +291,10 @@ Partial Public Class GARROLIN_PostController
                     cmd.Parameters.AddWithValue("@WhsCode", xssProtection(item.Warehouse))
                     cmd.Parameters.AddWithValue("@Quantity", xssProtection(item.Quantity))
                     Dim oDTQty As DataTable = DBSQL.getValueFromSP(cmd, Entity)
-                    Dim errorMSG As String = ""
                     If oDTQty.Rows.Count > 0 Then
-                        errorMSG = oDTQty.Rows(0)("RetMessage")
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
                         G_DI_Company.Disconnect()
-                        dtError = Mod_Main.getErrorTable("-2222", errorMSG)
+                        dtError = Mod_Main.getErrorTable("-2222", oDTQty.Rows(0)("RetMessage"))
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                 Next
@@ -356,29 +344,23 @@ Partial Public Class GARROLIN_PostController
                     End If
                 End If
 
-                Dim lRetCode2 As Integer
-                lRetCode2 = oDoc.Add()
-
-
-                Dim errMsg As String = ""
-                If lRetCode2 <> 0 Then
+                Dim RetCode As Integer = oDoc.Add()
+                If RetCode <> 0 Then
                     Dim errorMSG As String = G_DI_Company.GetLastErrorDescription
-                    G_DI_Company.GetLastError(lRetCode2, errorMSG)
-                    errMsg = errorMSG
+                    G_DI_Company.GetLastError(RetCode, errorMSG)
 
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
                     G_DI_Company.Disconnect()
-                    dtError = Mod_Main.getErrorTable("-2222", errMsg)
+                    dtError = Mod_Main.getErrorTable("-2222", errorMSG)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
                 Dim LatestObjTyp As String = G_DI_Company.GetNewObjectType.TrimEnd
                 Dim LatestDocEntry As String = G_DI_Company.GetNewObjectKey.Trim
-                Dim errorMsgg As String = ""
-                Dim DeleteItemDetailRes As Boolean = DeleteItemDetails(OrderDetails.RefId, errorMsgg)
-                If DeleteItemDetailRes = False Then
+                Dim deleteError As String = ""
+                If DeleteItemDetails(OrderDetails.RefId, deleteError) = False Then
                     G_DI_Company.Disconnect()
-                    dtError = Mod_Main.getErrorTable("-2222", errorMsgg)
+                    dtError = Mod_Main.getErrorTable("-2222", deleteError)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
                 Dim cmdd As SqlCommand
