@@ -29,36 +29,36 @@ Partial Public Class GARROLIN_PostController
             If Convert.ToInt16(xssProtection(InvoiceDetails.DocumentSeries)) > 0 Then
                 Dim DocDate As String = xssProtection(InvoiceDetails.DocumentDate)
                 Dim DeliveryDate As String = xssProtection(InvoiceDetails.DeliveryDate)
-                Dim val As SAPbobsCOM.Documents =
+                Dim oInvoice As SAPbobsCOM.Documents =
                             G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
-                val.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
-                val.CardCode = xssProtection(InvoiceDetails.CardCode)
+                oInvoice.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
+                oInvoice.CardCode = xssProtection(InvoiceDetails.CardCode)
                 If xssProtection(InvoiceDetails.SalesExecutive) <> "" Then
-                    val.SalesPersonCode = xssProtection(InvoiceDetails.SalesExecutive)
+                    oInvoice.SalesPersonCode = xssProtection(InvoiceDetails.SalesExecutive)
                 End If
 
-                val.BPL_IDAssignedToInvoice = xssProtection(InvoiceDetails.Branch)
-                val.Series = Convert.ToInt16(xssProtection(InvoiceDetails.DocumentSeries))
-                val.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
-                val.NumAtCard = xssProtection(InvoiceDetails.ReferenceNo)
-                val.DocDueDate = New Date(Mid(DeliveryDate, 1, 4), Mid(DeliveryDate, 5, 2), Mid(DeliveryDate, 7, 2))
-                val.DocCurrency = xssProtection(InvoiceDetails.Currency)
+                oInvoice.BPL_IDAssignedToInvoice = xssProtection(InvoiceDetails.Branch)
+                oInvoice.Series = Convert.ToInt16(xssProtection(InvoiceDetails.DocumentSeries))
+                oInvoice.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                oInvoice.NumAtCard = xssProtection(InvoiceDetails.ReferenceNo)
+                oInvoice.DocDueDate = New Date(Mid(DeliveryDate, 1, 4), Mid(DeliveryDate, 5, 2), Mid(DeliveryDate, 7, 2))
+                oInvoice.DocCurrency = xssProtection(InvoiceDetails.Currency)
                 If xssProtection(InvoiceDetails.ContactPerson) <> "" Then
-                    val.ContactPersonCode = xssProtection(InvoiceDetails.ContactPerson)
+                    oInvoice.ContactPersonCode = xssProtection(InvoiceDetails.ContactPerson)
                 End If
                 If xssProtection(InvoiceDetails.PaymentTerm) <> "" Then
-                    val.GroupNumber = xssProtection(InvoiceDetails.PaymentTerm)
+                    oInvoice.GroupNumber = xssProtection(InvoiceDetails.PaymentTerm)
                 End If
-                val.ShipToCode = xssProtection(InvoiceDetails.ShipToAddress)
-                val.PayToCode = xssProtection(InvoiceDetails.BillToAddress)
+                oInvoice.ShipToCode = xssProtection(InvoiceDetails.ShipToAddress)
+                oInvoice.PayToCode = xssProtection(InvoiceDetails.BillToAddress)
                 If xssProtection(InvoiceDetails.ShippingType) <> "" Then
-                    val.TransportationCode = xssProtection(InvoiceDetails.ShippingType)
+                    oInvoice.TransportationCode = xssProtection(InvoiceDetails.ShippingType)
                 End If
-                val.Comments = xssProtection(InvoiceDetails.Remarks)
+                oInvoice.Comments = xssProtection(InvoiceDetails.Remarks)
 
                 Dim TotalValue As Double = 0
                 Dim cnt As Integer = 0
-                Dim dts As DataTable
+                Dim dtBatches As DataTable
                 For Each Item As GARROLIN_MODEL_ARINVOICE_ITEMS In InvoiceDetails.Items
 
 
@@ -68,24 +68,24 @@ Partial Public Class GARROLIN_PostController
                     sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(Item.DocEntry))
                     sqlCmd.Parameters.AddWithValue("@LineNum", xssProtection(Item.LineNum))
                     sqlCmd.Parameters.AddWithValue("@ItemCode", xssProtection(Item.ItemCode))
-                    dts = Process_API(sqlCmd, Entity)
-                    val.Lines.ItemCode = xssProtection(Item.ItemCode)
-                    val.Lines.WarehouseCode = xssProtection(Item.Warehouse)
-                    val.Lines.Quantity = xssProtection(Item.Quantity)
-                    val.Lines.TaxCode = xssProtection(Item.TaxCode)
-                    val.Lines.TaxTotal = xssProtection(Item.TaxAmount)
-                    val.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
-                    val.Lines.LineTotal = xssProtection(Item.Amount)
-                    val.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(Item.Scheme)
-                    TotalValue += val.Lines.LineTotal + val.Lines.TaxTotal
+                    dtBatches = Process_API(sqlCmd, Entity)
+                    oInvoice.Lines.ItemCode = xssProtection(Item.ItemCode)
+                    oInvoice.Lines.WarehouseCode = xssProtection(Item.Warehouse)
+                    oInvoice.Lines.Quantity = xssProtection(Item.Quantity)
+                    oInvoice.Lines.TaxCode = xssProtection(Item.TaxCode)
+                    oInvoice.Lines.TaxTotal = xssProtection(Item.TaxAmount)
+                    oInvoice.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
+                    oInvoice.Lines.LineTotal = xssProtection(Item.Amount)
+                    oInvoice.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(Item.Scheme)
+                    TotalValue += oInvoice.Lines.LineTotal + oInvoice.Lines.TaxTotal
                     cnt = 0
-                    Do While dts.Rows.Count > cnt
-                        val.Lines.BatchNumbers.BatchNumber = dts.Rows(cnt)("BatchNo")
-                        val.Lines.BatchNumbers.Quantity = dts.Rows(cnt)("Quantity")
-                        val.Lines.BatchNumbers.Add()
+                    Do While dtBatches.Rows.Count > cnt
+                        oInvoice.Lines.BatchNumbers.BatchNumber = dtBatches.Rows(cnt)("BatchNo")
+                        oInvoice.Lines.BatchNumbers.Quantity = dtBatches.Rows(cnt)("Quantity")
+                        oInvoice.Lines.BatchNumbers.Add()
                         cnt = cnt + 1
                     Loop
-                    val.Lines.Add()
+                    oInvoice.Lines.Add()
                     sqlCmd.Dispose()
 
 
@@ -109,15 +109,15 @@ Partial Public Class GARROLIN_PostController
                     Next
 
                     If isAttachmentPresent Then
-                        Dim ADRet As Integer = objAttachment.Add
-                        Dim DocEntry As String = ""
-                        If ADRet = 0 Then
-                            DocEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
+                        Dim attachRetCode As Integer = objAttachment.Add
+                        Dim attachEntry As String = ""
+                        If attachRetCode = 0 Then
+                            attachEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
                         Else
                             Dim attachErrMsg As String = G_DI_Company.GetLastErrorDescription
-                            G_DI_Company.GetLastError(ADRet, attachErrMsg)
+                            G_DI_Company.GetLastError(attachRetCode, attachErrMsg)
                             Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
-                            Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                             If G_DI_Company.InTransaction Then
                                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
@@ -125,8 +125,8 @@ Partial Public Class GARROLIN_PostController
                             dtError = getErrorTable("-2222", attachErrMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
-                        If DocEntry <> "" Then
-                            val.AttachmentEntry = DocEntry
+                        If attachEntry <> "" Then
+                            oInvoice.AttachmentEntry = attachEntry
                         End If
                     End If
                 End If
@@ -146,7 +146,7 @@ Partial Public Class GARROLIN_PostController
                         If Not (TotalValue > 0) Then
                             Exit For
                         End If
-                        With val.DownPaymentsToDraw
+                        With oInvoice.DownPaymentsToDraw
                             .SetCurrentLine(ind)
                             .DocEntry = dt.Rows(ind)("DocEntry")
                             If CDbl(dt.Rows(ind)("Balance")) >= TotalValue Then
@@ -161,7 +161,7 @@ Partial Public Class GARROLIN_PostController
                         End With
                     Next
                 End If
-                Dim RetCode = val.Add()
+                Dim RetCode = oInvoice.Add()
 
                 Dim ErrMsg As String = ""
 
@@ -172,13 +172,13 @@ Partial Public Class GARROLIN_PostController
                     If G_DI_Company.InTransaction Then
                         G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                     G_DI_Company.Disconnect()
                     dtError = getErrorTable("-2222", ErrMsg)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 Else
 
-                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                     Dim DocType As String = G_DI_Company.GetNewObjectType().TrimEnd()
                     Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim()
 
@@ -250,34 +250,34 @@ Partial Public Class GARROLIN_PostController
             Dim dt As DataTable = DBSQL.getValueFromSP(sqlCmd, Entity)
             If dt.Rows.Count > 0 Then
                 Dim DocDate As String = dt.Rows(0)("DocDate").ToString
-                Dim val As SAPbobsCOM.Documents =
+                Dim oInvoice As SAPbobsCOM.Documents =
                         G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
-                val.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
-                val.CardCode = xssProtection(InvoiceDetails.CardCode)
-                val.SalesPersonCode = InvoiceDetails.SalesExecutive
-                val.BPL_IDAssignedToInvoice = InvoiceDetails.Branch
-                val.Series = Convert.ToInt16(dt.Rows(0)("Series").ToString)
-                val.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
-                val.DocDueDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
-                val.DocCurrency = InvoiceDetails.Currency
-                val.ContactPersonCode = InvoiceDetails.ContactPerson
-                val.GroupNumber = InvoiceDetails.PaymentTerm
-                val.ShipToCode = InvoiceDetails.ShipToAddress
-                val.PayToCode = InvoiceDetails.BillToAddress
-                val.TransportationCode = InvoiceDetails.ShippingType
-                val.Comments = InvoiceDetails.Remarks
+                oInvoice.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
+                oInvoice.CardCode = xssProtection(InvoiceDetails.CardCode)
+                oInvoice.SalesPersonCode = InvoiceDetails.SalesExecutive
+                oInvoice.BPL_IDAssignedToInvoice = InvoiceDetails.Branch
+                oInvoice.Series = Convert.ToInt16(dt.Rows(0)("Series").ToString)
+                oInvoice.DocDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                oInvoice.DocDueDate = New Date(Mid(DocDate, 1, 4), Mid(DocDate, 5, 2), Mid(DocDate, 7, 2))
+                oInvoice.DocCurrency = InvoiceDetails.Currency
+                oInvoice.ContactPersonCode = InvoiceDetails.ContactPerson
+                oInvoice.GroupNumber = InvoiceDetails.PaymentTerm
+                oInvoice.ShipToCode = InvoiceDetails.ShipToAddress
+                oInvoice.PayToCode = InvoiceDetails.BillToAddress
+                oInvoice.TransportationCode = InvoiceDetails.ShippingType
+                oInvoice.Comments = InvoiceDetails.Remarks
 
                 For Each Item As GARROLIN_MODEL_ARINVOICE_ITEMS In InvoiceDetails.Items
 
-                    val.Lines.ItemCode = xssProtection(Item.ItemCode)
-                    val.Lines.WarehouseCode = xssProtection(Item.Warehouse)
-                    val.Lines.Quantity = xssProtection(Item.Quantity)
-                    val.Lines.TaxCode = xssProtection(Item.TaxCode)
-                    val.Lines.TaxTotal = xssProtection(Item.TaxAmount)
-                    val.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
-                    val.Lines.LineTotal = xssProtection(Item.Amount)
-                    val.Lines.UserFields.Fields.Item("U_Scheme").Value = xssProtection(Item.Scheme)
-                    val.Lines.Add()
+                    oInvoice.Lines.ItemCode = xssProtection(Item.ItemCode)
+                    oInvoice.Lines.WarehouseCode = xssProtection(Item.Warehouse)
+                    oInvoice.Lines.Quantity = xssProtection(Item.Quantity)
+                    oInvoice.Lines.TaxCode = xssProtection(Item.TaxCode)
+                    oInvoice.Lines.TaxTotal = xssProtection(Item.TaxAmount)
+                    oInvoice.Lines.DiscountPercent = xssProtection(Item.DiscountPercent)
+                    oInvoice.Lines.LineTotal = xssProtection(Item.Amount)
+                    oInvoice.Lines.UserFields.Fields.Item("U_Scheme").Value = xssProtection(Item.Scheme)
+                    oInvoice.Lines.Add()
                 Next
 
                 'Attachment code
@@ -299,21 +299,21 @@ Partial Public Class GARROLIN_PostController
                     Next
 
                     If isAttachmentPresent Then
-                        Dim ADRet As Integer = objAttachment.Add
-                        Dim DocEntry As String = ""
-                        If ADRet = 0 Then
-                            DocEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
+                        Dim attachRetCode As Integer = objAttachment.Add
+                        Dim attachEntry As String = ""
+                        If attachRetCode = 0 Then
+                            attachEntry = G_DI_Company.GetNewObjectKey().Split(Chr(9))(0)
                         Else
                             Dim attachErrMsg As String = G_DI_Company.GetLastErrorDescription
-                            G_DI_Company.GetLastError(ADRet, attachErrMsg)
+                            G_DI_Company.GetLastError(attachRetCode, attachErrMsg)
                             Runtime.InteropServices.Marshal.ReleaseComObject(objAttachment)
-                            Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                             G_DI_Company.Disconnect()
                             dtError = getErrorTable("-2222", attachErrMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
-                        If DocEntry <> "" Then
-                            val.AttachmentEntry = DocEntry
+                        If attachEntry <> "" Then
+                            oInvoice.AttachmentEntry = attachEntry
                         End If
                     End If
                 End If
@@ -322,7 +322,7 @@ Partial Public Class GARROLIN_PostController
                     G_DI_Company.StartTransaction()
                 End If
 
-                Dim RetCode = val.Add()
+                Dim RetCode = oInvoice.Add()
 
                 Dim ErrMsg As String = ""
 
@@ -333,13 +333,13 @@ Partial Public Class GARROLIN_PostController
                     If G_DI_Company.InTransaction Then
                         G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                     G_DI_Company.Disconnect()
                     dtError = getErrorTable("-2222", ErrMsg)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 Else
 
-                    Runtime.InteropServices.Marshal.ReleaseComObject(val)
+                    Runtime.InteropServices.Marshal.ReleaseComObject(oInvoice)
                     Dim DocType As String = G_DI_Company.GetNewObjectType().TrimEnd()
                     Dim DocEntry As String = G_DI_Company.GetNewObjectKey().Trim()
 

@@ -21,15 +21,15 @@ Namespace Controllers
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
 
-                Dim str As String = ""
+                Dim ItemCode As String = ""
                 For Each obj As GARROLIN_MODEL_BATCHPROCESS_ITEMS In BatchDetails.Items
-                    str += IIf(str <> "", ";", "") + xssProtection(obj.ItemCode)
+                    ItemCode += IIf(ItemCode <> "", ";", "") + xssProtection(obj.ItemCode)
                 Next
 
                 Dim cmd As New SqlCommand("GARROLIN_SP_Post_RemoveBatchItem")
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@RefId", xssProtection(BatchDetails.RefId))
-                cmd.Parameters.AddWithValue("@ItemCode", str)
+                cmd.Parameters.AddWithValue("@ItemCode", ItemCode)
                 Return Request.CreateResponse(HttpStatusCode.OK, Process_API(cmd, Entity))
             Catch ex As Exception
                 dtError = getErrorTable("-2222", ex.Message)
@@ -109,7 +109,7 @@ Namespace Controllers
 
                     If (ARDownPaymentInv.Attachments IsNot Nothing) Then
                         Dim AttachmentAdded As Boolean = False
-                        Dim lRetCode1 As Integer
+                        Dim attachRetCode As Integer
                         Dim attachment As SAPbobsCOM.Attachments2 = company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
                         For Each obj As GARROLIN_MODEL_ARDOWNPAYMENTINVOICE_ATCHMNTN In ARDownPaymentInv.Attachments
                             AttachmentAdded = True
@@ -123,13 +123,13 @@ Namespace Controllers
                             attachment.Lines.Add()
                         Next
                         If (AttachmentAdded = True) Then
-                            lRetCode1 = attachment.Add
+                            attachRetCode = attachment.Add
                             Dim AttachmentAbsEntry As String = ""
-                            If lRetCode1 = 0 Then
+                            If attachRetCode = 0 Then
                                 AttachmentAbsEntry = company.GetNewObjectKey.Split(Chr(9))(0)
                             Else
                                 Dim stEr As String = company.GetLastErrorDescription()
-                                company.GetLastError(lRetCode1, stEr)
+                                company.GetLastError(attachRetCode, stEr)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(attachment)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
                                 company.Disconnect()
@@ -166,7 +166,7 @@ Namespace Controllers
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
                         Dim DocumentType As String = company.GetNewObjectType.TrimEnd
                         Dim DocEntry As String = company.GetNewObjectKey.Trim
-                        Dim refID As String = ""
+                        Dim deleteError As String = ""
 
                         If Post_IncomingPayment(DocEntry, company, errMsg, SAPbobsCOM.BoObjectTypes.oDownPayments) = False Then
                             If company.InTransaction = True Then
@@ -176,12 +176,12 @@ Namespace Controllers
                             dtError = getErrorTable("-2222", errMsg)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
-                        If DeleteItemDetails(ARDownPaymentInv.RefId, refID) = False Then
+                        If DeleteItemDetails(ARDownPaymentInv.RefId, deleteError) = False Then
                             If company.InTransaction = True Then
                                 company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
                             If company.Connected = True Then company.Disconnect()
-                            dtError = getErrorTable("-2222", refID)
+                            dtError = getErrorTable("-2222", deleteError)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         If company.InTransaction = True Then
@@ -253,8 +253,8 @@ Namespace Controllers
                 cmd.Parameters.AddWithValue("@DocKey", xssProtection(InvoiceDetails.DocKey))
                 Dim ds As DataSet = DBSQL.getValueFromSP_DataSet(cmd, Entity)
                 Dim dtHeader As DataTable = ds.Tables(0)
-                Dim dtTab1 As DataTable = ds.Tables(1)
-                Dim dtTab2 As DataTable = ds.Tables(2)
+                Dim dtLines As DataTable = ds.Tables(1)
+                Dim dtBatches As DataTable = ds.Tables(2)
 
                 If dtSeries.Rows.Count > 0 Then
                     Dim ARDocDate As String = xssProtection(dtHeader.Rows(0)("InvDate"))
@@ -285,16 +285,16 @@ Namespace Controllers
                     oDocument.Comments = "DI:Based On InvNo. " & xssProtection(dtHeader.Rows(0)("InvNo")) & " Dt. " & xssProtection(dtHeader.Rows(0)("InvDateDsp"))
                     Dim lineNo As Integer = 0
                     Dim dr() As DataRow
-                    For i As Integer = 0 To dtTab1.Rows.Count - 1
-                        oDocument.Lines.ItemCode = xssProtection(dtTab1.Rows(i)("ItemCode"))
-                        oDocument.Lines.WarehouseCode = xssProtection(dtTab1.Rows(i)("Whse"))
-                        oDocument.Lines.Quantity = xssProtection(dtTab1.Rows(i)("Quantity"))
-                        oDocument.Lines.Price = xssProtection(dtTab1.Rows(i)("Price"))
-                        oDocument.Lines.DiscountPercent = xssProtection(dtTab1.Rows(i)("DiscPrcnt"))
-                        oDocument.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(dtTab1.Rows(i)("Scheme"))
+                    For i As Integer = 0 To dtLines.Rows.Count - 1
+                        oDocument.Lines.ItemCode = xssProtection(dtLines.Rows(i)("ItemCode"))
+                        oDocument.Lines.WarehouseCode = xssProtection(dtLines.Rows(i)("Whse"))
+                        oDocument.Lines.Quantity = xssProtection(dtLines.Rows(i)("Quantity"))
+                        oDocument.Lines.Price = xssProtection(dtLines.Rows(i)("Price"))
+                        oDocument.Lines.DiscountPercent = xssProtection(dtLines.Rows(i)("DiscPrcnt"))
+                        oDocument.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(dtLines.Rows(i)("Scheme"))
 
                         lineNo = 0
-                        dr = dtTab2.Select("ItemCode='" & dtTab1.Rows(i)("ItemCode").ToString().Trim() & "'")
+                        dr = dtBatches.Select("ItemCode='" & dtLines.Rows(i)("ItemCode").ToString().Trim() & "'")
                         While (dr.Length > lineNo)
                             oDocument.Lines.BatchNumbers.ItemCode = dr(lineNo)("ItemCode")
                             oDocument.Lines.BatchNumbers.BatchNumber = dr(lineNo)("BatchNo")

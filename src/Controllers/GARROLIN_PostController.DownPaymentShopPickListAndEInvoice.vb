@@ -138,7 +138,7 @@ Partial Public Class GARROLIN_PostController
     Public Function Post_ShopPickList(ByVal ShopDetails As GARROLIN_MODEL_UDOSHOP_PICKLIST_HEADER) As HttpResponseMessage
         Dim oCompany As SAPbobsCOM.Company = Nothing
         Dim lErrCode As Integer
-        Dim SalesOrderNo As String = ""
+        Dim Message As String = ""
         dtTable.Columns.Add("ReturnCode")
         dtTable.Columns.Add("ReturnMsg")
         Try
@@ -203,14 +203,14 @@ Partial Public Class GARROLIN_PostController
                 generalData_resParams = GeneralService_ShopPick.Add(GeneralData_ShopPick)
                 ' A returned DocEntry of 0 means the add did not create a record.
                 If Convert.ToInt32(generalData_resParams.GetProperty("DocEntry")) = 0 Then
-                    SalesOrderNo = oCompany.GetLastErrorDescription
-                    oCompany.GetLastError(lErrCode, SalesOrderNo)
+                    Message = oCompany.GetLastErrorDescription
+                    oCompany.GetLastError(lErrCode, Message)
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(GeneralService_ShopPick)
                     If oCompany.InTransaction = True Then
                         oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     End If
                     oCompany.Disconnect()
-                    dtError = getErrorTable("-2222", SalesOrderNo)
+                    dtError = getErrorTable("-2222", Message)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
                 generalDataParam_ShopPick = GeneralService_ShopPick.GetDataInterface(GeneralServiceDataInterfaces.gsGeneralDataParams)
@@ -220,8 +220,8 @@ Partial Public Class GARROLIN_PostController
                 ' The commit happens only after the add returned a non-zero DocEntry.
                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                 If oCompany.Connected Then oCompany.Disconnect()
-                SalesOrderNo = "Your Shop Pick list No. [" & DocEntry_ShopPick & "]done successfully submitted."
-                dtError = getErrorTable("-0000", SalesOrderNo)
+                Message = "Your Shop Pick list No. [" & DocEntry_ShopPick & "]done successfully submitted."
+                dtError = getErrorTable("-0000", Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             Else
                 ' Rolls back the transaction opened earlier so that nothing is kept when no series
@@ -230,8 +230,8 @@ Partial Public Class GARROLIN_PostController
                     oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                 End If
                 oCompany.Disconnect()
-                SalesOrderNo = "Series Not found."
-                dtError = getErrorTable("-2222", SalesOrderNo)
+                Message = "Series Not found."
+                dtError = getErrorTable("-2222", Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End If
 
@@ -262,13 +262,13 @@ Partial Public Class GARROLIN_PostController
     <HttpPost()>
     Public Function Post_Generate_EInvoice(<FromBody()> ByVal invoiceDetail As GARROLIN_MODEL_E_INVOICE) As HttpResponseMessage
         Dim oCompany As SAPbobsCOM.Company = Nothing
-        Dim JSONstring As String = ""
-        Dim DocEntry As String = ""
+        Dim Message As String = ""
         Dim Irn As String = ""
-        Dim ErrMsg As String = ""
+        Dim Status As String = ""
+        Dim Info As String = ""
         Dim AckNo As String = ""
         Dim AckDt As DateTime = Nothing
-        Dim Status As String = ""
+        Dim SignedInvoice As String = ""
         Dim SignedQrCode As String = ""
         Dim EwbNo As String = ""
         Dim EwbDt As DateTime = Nothing
@@ -298,7 +298,7 @@ Partial Public Class GARROLIN_PostController
             End If
             ' The values written into Irn, AckNo, QR code and e-way bill fields are stored only
             ' when this returns True.
-            If POSTeInvoice(qStr, Irn, AckNo, AckDt, DocEntry, Status, SignedQrCode, EwbNo, EwbDt, EwbValidTill, ErrMsg, JSONstring) Then
+            If POSTeInvoice(qStr, Status, AckNo, AckDt, Irn, SignedInvoice, SignedQrCode, EwbNo, EwbDt, EwbValidTill, Info, Message) Then
                 If oCompany.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB Then
                     ' Single quotes are doubled so the returned text cannot close the string
                     ' literal.
@@ -307,9 +307,8 @@ Partial Public Class GARROLIN_PostController
 
                     rSet.DoQuery(qStr)
 
-                    ' DocEntry here is the value returned by POSTeInvoice, not InvDocEntry, and it
-                    ' goes into FormNo.
-                    qStr = "UPDATE ""INV12""" & Space(9) & "SET ""FormNo""='" & Replace(DocEntry, "'", "''") & "' " & vbCrLf &
+                    ' The Irn returned by POSTeInvoice goes into FormNo.
+                    qStr = "UPDATE ""INV12""" & Space(9) & "SET ""FormNo""='" & Replace(Irn, "'", "''") & "' " & vbCrLf &
                             "   WHERE ""DocEntry""=" & InvDocEntry & " "
 
                     rSet.DoQuery(qStr)
@@ -343,7 +342,7 @@ Partial Public Class GARROLIN_PostController
 
                     rSet.DoQuery(qStr)
 
-                    qStr = "UPDATE ""INV12""" & Space(9) & "SET ""FormNo""='" & Replace(DocEntry, "'", "''") & "' " & vbCrLf &
+                    qStr = "UPDATE ""INV12""" & Space(9) & "SET ""FormNo""='" & Replace(Irn, "'", "''") & "' " & vbCrLf &
                             "   WHERE ""DocEntry""=" & InvDocEntry & " "
 
                     rSet.DoQuery(qStr)
@@ -367,11 +366,10 @@ Partial Public Class GARROLIN_PostController
                         End Try
                     End If
                 End If
-                ' The JSON text from the call is returned as the message on both success and
-                ' failure.
-                dtError = getErrorTable("-0000", JSONstring)
+                ' The call's message is returned on both success and failure.
+                dtError = getErrorTable("-0000", Message)
             Else
-                dtError = getErrorTable("-2222", JSONstring)
+                dtError = getErrorTable("-2222", Message)
             End If
             oCompany.Disconnect()
             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -397,13 +395,13 @@ Partial Public Class GARROLIN_PostController
     <HttpPost()>
     Public Function Post_Generate_EWayBill(<FromBody()> ByVal EWayBill As GARROLIN_MODEL_EWAYBILL) As HttpResponseMessage
         Dim oCompany As SAPbobsCOM.Company = Nothing
-        Dim JSONstring As String = ""
-        Dim DocEntry As String = ""
+        Dim Message As String = ""
         Dim Irn As String = ""
-        Dim ErrMsg As String = ""
+        Dim Status As String = ""
+        Dim Info As String = ""
         Dim AckNo As String = ""
         Dim AckDt As DateTime = Nothing
-        Dim Status As String = ""
+        Dim SignedInvoice As String = ""
         Dim SignedQrCode As String = ""
         Dim EwbNo As String = ""
         Dim EwbDt As DateTime = Nothing
@@ -432,7 +430,7 @@ Partial Public Class GARROLIN_PostController
             Else
                 qStr = "EXEC ""GARROLIN_SP_IRN_EWAYBILL"" " & InvDocEntry & " "
             End If
-            If eInvoice.eWaybillonIRN(rSet, qStr, Irn, AckNo, AckDt, DocEntry, Status, SignedQrCode, EwbNo, EwbDt, EwbValidTill, ErrMsg, JSONstring) Then
+            If eInvoice.eWaybillonIRN(rSet, qStr, Status, AckNo, AckDt, Irn, SignedInvoice, SignedQrCode, EwbNo, EwbDt, EwbValidTill, Info, Message) Then
                 If oCompany.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB Then
                     qStr = "UPDATE ""OINV"" SET ""U_WAYBILNO""='" & Replace(EwbNo, "'", "''") & "'," &
                                            Space(4) & """U_WAYBILDT""='" & Format(EwbDt, "yyyy-MM-ddTHH:mm:ss") & "' "
@@ -451,10 +449,10 @@ Partial Public Class GARROLIN_PostController
                 ' A single update runs for both database types. Only the date format differs
                 ' between them.
                 rSet.DoQuery(qStr)
-                dtError = getErrorTable("-0000", JSONstring)
+                dtError = getErrorTable("-0000", Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             Else
-                dtError = getErrorTable("-2222", JSONstring)
+                dtError = getErrorTable("-2222", Message)
                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
             End If
         Catch ex As Exception

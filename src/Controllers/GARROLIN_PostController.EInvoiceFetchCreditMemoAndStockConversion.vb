@@ -156,17 +156,17 @@ Namespace Controllers
                     End If
 
                     errCode = oARCreditMemo.Add
-                    Dim errMsg1 As String = ""
+                    Dim errMsg As String = ""
                     If errCode <> 0 Then
-                        errMsg1 = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, errMsg1)
+                        errMsg = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg)
 
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
                         Runtime.InteropServices.Marshal.ReleaseComObject(oARCreditMemo)
                         oCompany.Disconnect()
-                        dtError = getErrorTable("-2222", errMsg1)
+                        dtError = getErrorTable("-2222", errMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         Runtime.InteropServices.Marshal.ReleaseComObject(oARCreditMemo)
@@ -176,15 +176,15 @@ Namespace Controllers
                         ' mapped to the user-facing DocNum by the stored procedure below.
                         newObjectType = oCompany.GetNewObjectType.TrimEnd
                         newObjectKey = oCompany.GetNewObjectKey.Trim
-                        Dim errMsg2 As String = ""
+                        Dim deleteError As String = ""
                         ' The cart rows for RefId are deleted before the commit, so the commit
                         ' happens only once the cleanup has succeeded.
-                        If DeleteItemDetails(CreditMemoDetails.RefId, errMsg2) = False Then
+                        If DeleteItemDetails(CreditMemoDetails.RefId, deleteError) = False Then
                             If oCompany.InTransaction Then
                                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
                             oCompany.Disconnect()
-                            dtError = getErrorTable("-2222", errMsg2)
+                            dtError = getErrorTable("-2222", deleteError)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         If oCompany.InTransaction Then
@@ -198,15 +198,15 @@ Namespace Controllers
                         sqlCmd.Parameters.AddWithValue("@ObjType", xssProtection(newObjectType))
                         sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(newObjectKey))
                         dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
-                        Dim UDFValue As String = ""
+                        Dim DocNum As String = ""
                         ' If no row comes back, the success message is sent with an empty document
                         ' number.
                         If dtTable.Rows.Count > 0 Then
-                            UDFValue = dtTable.Rows(0).Item("DocNum")
+                            DocNum = dtTable.Rows(0).Item("DocNum")
                         End If
 
                         oCompany.Disconnect()
-                        dtError = getErrorTable("-0000", "Your Credit Memo No. " & UDFValue & " successfully submitted.")
+                        dtError = getErrorTable("-0000", "Your Credit Memo No. " & DocNum & " successfully submitted.")
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                 Else
@@ -252,9 +252,9 @@ Namespace Controllers
         <HttpPost()>
         Public Function Post_StockConversion(StockDetails As GARROLIN_MODEL_STOCKCONVERSION_HEADER) As HttpResponseMessage
             Dim oCompany As SAPbobsCOM.Company = Nothing
-            Dim _GoodIssueStr As String = ""
-            Dim _GoodReceiptStr As String = ""
-            Dim _DocNum As String = ""
+            Dim GoodIssueStr As String = ""
+            Dim GoodReceiptStr As String = ""
+            Dim DocNum As String = ""
             Try
                 If Not Authenticate(Request, CardCode, UserId, Entity, dtError) Then
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -262,8 +262,8 @@ Namespace Controllers
                 ConnectSAP(oCompany, Entity)
                 Dim sqlCmd As SqlCommand
                 Dim dtTable As DataTable
-                Dim SeriesCode As String = ""
-                Dim errMsg1 As String = ""
+                Dim ReceiptDocDate As String = ""
+                Dim errMsg As String = ""
                 Dim errCode As Integer
                 sqlCmd = New SqlCommand("GARROLIN_SP_GetSeriesDetails")
                 sqlCmd.CommandType = CommandType.StoredProcedure
@@ -281,7 +281,7 @@ Namespace Controllers
                 End If
                 If dtTable.Rows.Count > 0 Then
 
-                    SeriesCode = dtTable.Rows(0).Item("DocDate").ToString
+                    ReceiptDocDate = dtTable.Rows(0).Item("DocDate").ToString
 
                     Dim oGoodReceipt As SAPbobsCOM.Documents
                     oGoodReceipt = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
@@ -292,8 +292,8 @@ Namespace Controllers
                     ' The DocDate column is read as a yyyyMMdd string: characters 1-4 give the
                     ' year, 5-6 the month and 7-8 the day. A shorter or non-numeric value makes
                     ' the conversion throw.
-                    oGoodReceipt.DocDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
-                    oGoodReceipt.DocDueDate = New DateTime(Mid(SeriesCode, 1, 4), Mid(SeriesCode, 5, 2), Mid(SeriesCode, 7, 2))
+                    oGoodReceipt.DocDate = New DateTime(Mid(ReceiptDocDate, 1, 4), Mid(ReceiptDocDate, 5, 2), Mid(ReceiptDocDate, 7, 2))
+                    oGoodReceipt.DocDueDate = New DateTime(Mid(ReceiptDocDate, 1, 4), Mid(ReceiptDocDate, 5, 2), Mid(ReceiptDocDate, 7, 2))
                     oGoodReceipt.Comments = "DI: Good Receipt Stock Conversion"
                     ' Each pass fills the current line and then Add opens a new one for the next
                     ' item.
@@ -305,14 +305,14 @@ Namespace Controllers
                     Next
                     errCode = oGoodReceipt.Add
                     If errCode <> 0 Then
-                        errMsg1 = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, errMsg1)
+                        errMsg = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg)
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodReceipt)
                         oCompany.Disconnect()
-                        dtError = getErrorTable("-2222", errMsg1)
+                        dtError = getErrorTable("-2222", errMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodReceipt)
@@ -320,16 +320,16 @@ Namespace Controllers
                         Dim newObjectKey As String
                         newObjectType = oCompany.GetNewObjectType.TrimEnd
                         newObjectKey = oCompany.GetNewObjectKey.Trim
-                        Dim errMsg2 As String = ""
+                        Dim deleteError As String = ""
                         ' Receipt cart rows are removed before the issue is attempted. They are
                         ' removed within the same open SAP transaction, but this SQL deletion
                         ' itself is not part of it.
-                        If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodReceipt", errMsg2) = False Then
+                        If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodReceipt", deleteError) = False Then
                             If oCompany.InTransaction Then
                                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
                             oCompany.Disconnect()
-                            dtError = getErrorTable("-2222", errMsg2)
+                            dtError = getErrorTable("-2222", deleteError)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         sqlCmd = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
@@ -338,9 +338,9 @@ Namespace Controllers
                         sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(newObjectKey))
                         dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
                         If dtTable.Rows.Count > 0 Then
-                            _DocNum = dtTable.Rows(0).Item("DocNum")
+                            DocNum = dtTable.Rows(0).Item("DocNum")
                         End If
-                        _GoodReceiptStr = " Good Receipt No. " & _DocNum & " "
+                        GoodReceiptStr = " Good Receipt No. " & DocNum & " "
                     End If
                 Else
                     oCompany.Disconnect()
@@ -357,19 +357,19 @@ Namespace Controllers
                 sqlCmd.Parameters.AddWithValue("@ObjType", "60")
                 dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
                 If dtTable.Rows.Count > 0 Then
-                    Dim _SeriesCode As String = dtTable.Rows(0).Item("DocDate").ToString
+                    Dim IssueDocDate As String = dtTable.Rows(0).Item("DocDate").ToString
                     Dim oGoodIssue As SAPbobsCOM.Documents
                     oGoodIssue = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenExit)
                     oGoodIssue.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInventoryGenExit
                     oGoodIssue.BPL_IDAssignedToInvoice = 1
                     oGoodIssue.Series = Convert.ToInt64(xssProtection(dtTable.Rows(0).Item("Series").ToString))
-                    oGoodIssue.DocDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
-                    oGoodIssue.DocDueDate = New DateTime(Mid(_SeriesCode, 1, 4), Mid(_SeriesCode, 5, 2), Mid(_SeriesCode, 7, 2))
+                    oGoodIssue.DocDate = New DateTime(Mid(IssueDocDate, 1, 4), Mid(IssueDocDate, 5, 2), Mid(IssueDocDate, 7, 2))
+                    oGoodIssue.DocDueDate = New DateTime(Mid(IssueDocDate, 1, 4), Mid(IssueDocDate, 5, 2), Mid(IssueDocDate, 7, 2))
                     oGoodIssue.Comments = "DI: Good Issue Stock Conversion"
                     ' The receipt's DocNum must contain a "/"; the text after the first "/"
                     ' becomes Reference2 of the issue, so "GR/125" gives "125". Without a "/" the
                     ' index throws and the catch below answers with the exception message.
-                    oGoodIssue.Reference2 = _DocNum.Split("/")(1)
+                    oGoodIssue.Reference2 = DocNum.Split("/")(1)
                     For Each itm As GARROLIN_MODEL_STOCKCONVERSION_ISSUE_ITEMS In StockDetails.IssueItems
                         oGoodIssue.Lines.ItemCode = xssProtection(itm.ItemCode)
                         oGoodIssue.Lines.WarehouseCode = xssProtection(itm.Warehouse)
@@ -378,15 +378,15 @@ Namespace Controllers
                     Next
                     errCode = oGoodIssue.Add
                     If errCode <> 0 Then
-                        errMsg1 = oCompany.GetLastErrorDescription
-                        oCompany.GetLastError(errCode, errMsg1)
+                        errMsg = oCompany.GetLastErrorDescription
+                        oCompany.GetLastError(errCode, errMsg)
                         If oCompany.InTransaction Then
                             oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                         End If
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodIssue)
                         oCompany.Disconnect()
 
-                        dtError = getErrorTable("-2222", errMsg1)
+                        dtError = getErrorTable("-2222", errMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
                         Runtime.InteropServices.Marshal.ReleaseComObject(oGoodIssue)
@@ -394,13 +394,13 @@ Namespace Controllers
                         Dim newObjectKey As String
                         newObjectType = oCompany.GetNewObjectType.TrimEnd
                         newObjectKey = oCompany.GetNewObjectKey.Trim
-                        Dim errMsg2 As String = ""
-                        If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodIssue", errMsg2) = False Then
+                        Dim deleteError As String = ""
+                        If DeleteProcessedItemForStockConversion(StockDetails.RefId, "GoodIssue", deleteError) = False Then
                             If oCompany.InTransaction Then
                                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             End If
                             oCompany.Disconnect()
-                            dtError = getErrorTable("-2222", errMsg2)
+                            dtError = getErrorTable("-2222", deleteError)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
                         ' The commit comes only after the issue is added and both cart cleanups
@@ -413,15 +413,15 @@ Namespace Controllers
                         sqlCmd.Parameters.AddWithValue("@ObjType", xssProtection(newObjectType))
                         sqlCmd.Parameters.AddWithValue("@DocEntry", xssProtection(newObjectKey))
                         dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
-                        _DocNum = ""
+                        DocNum = ""
                         If dtTable.Rows.Count > 0 Then
-                            _DocNum = dtTable.Rows(0).Item("DocNum")
+                            DocNum = dtTable.Rows(0).Item("DocNum")
                         End If
                         oCompany.Disconnect()
-                        _GoodIssueStr = "Good Issue No. " & _DocNum & " "
+                        GoodIssueStr = "Good Issue No. " & DocNum & " "
                         ' The message joins both numbers, for example " Good Receipt No. R  And
                         ' Good Issue No. I  successfully submitted."
-                        dtError = getErrorTable("-0000", _GoodReceiptStr & " And " & _GoodIssueStr & " successfully submitted.")
+                        dtError = getErrorTable("-0000", GoodReceiptStr & " And " & GoodIssueStr & " successfully submitted.")
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
 
                     End If

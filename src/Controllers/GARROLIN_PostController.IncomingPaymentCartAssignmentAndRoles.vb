@@ -12,7 +12,7 @@ Partial Public Class GARROLIN_PostController
     Public Function Post_IncomingPayment(ByVal invDocEntry As String, ByRef G_DI_Company As SAPbobsCOM.Company, ByRef errorMessage As String, Optional ByVal invType As SAPbobsCOM.BoObjectTypes = SAPbobsCOM.BoObjectTypes.oInvoices) As Boolean
         Dim oPayment As SAPbobsCOM.Payments
         Dim ret As Integer
-        Dim oARINV As SAPbobsCOM.Documents
+        Dim oInvoice As SAPbobsCOM.Documents
         Try
             oPayment = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oIncomingPayments)
             Dim cmd As New SqlCommand("GARROLIN_SP_GetSeriesDetails")
@@ -21,15 +21,15 @@ Partial Public Class GARROLIN_PostController
             cmd.Parameters.AddWithValue("@ObjType", "24")
             Dim dt As DataTable = DBSQL.getValueFromSP(cmd, Entity)
             If dt.Rows.Count > 0 Then
-                oARINV = G_DI_Company.GetBusinessObject(invType)
-                If oARINV.GetByKey(CInt(invDocEntry)) Then
-                    oPayment.CardCode = oARINV.CardCode
-                    oPayment.BPLID = oARINV.BPL_IDAssignedToInvoice
+                oInvoice = G_DI_Company.GetBusinessObject(invType)
+                If oInvoice.GetByKey(CInt(invDocEntry)) Then
+                    oPayment.CardCode = oInvoice.CardCode
+                    oPayment.BPLID = oInvoice.BPL_IDAssignedToInvoice
                     oPayment.Series = Convert.ToInt16(dt.Rows(0).Item("Series").ToString())
                     oPayment.Invoices.SetCurrentLine(0)
-                    oPayment.Invoices.DocEntry = oARINV.DocEntry
+                    oPayment.Invoices.DocEntry = oInvoice.DocEntry
                     oPayment.Invoices.InvoiceType = invType
-                    oPayment.CashSum = oARINV.DocTotal
+                    oPayment.CashSum = oInvoice.DocTotal
                     oPayment.Invoices.Add()
                     ret = oPayment.Add()
                     If ret <> 0 Then
@@ -102,9 +102,9 @@ Partial Public Class GARROLIN_PostController
 
             Dim success As Boolean = False
 
-            For Each arrline In CartDetails.Items
+            For Each lines In CartDetails.Items
 
-                If Post_PickList(CInt(arrline.SalesOrderDocEntry), G_DI_Company, ErrMsg) = False Then
+                If Post_PickList(CInt(lines.SalesOrderDocEntry), G_DI_Company, ErrMsg) = False Then
                     success = False
                     Exit For
                 Else

@@ -148,19 +148,19 @@ Partial Public Class GARROLIN_PostController
                         INNER JOIN [@GARROLIN_MD_APRVTMP] D ON D.Code =A.Code AND D.U_ACTIVE='Y'  
                     WHERE A.U_USERID ='" & Replace(UserId, "'", "''") & "' And D.U_ObjCode='" & Replace(ObjTyp, "'", "''") & "' 
                     GROUP BY D.Code,A.U_USERID,C.U_EMPLCODE"
-        Dim IRs As SAPbobsCOM.Recordset
-        IRs = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        IRs.DoQuery(SQL)
-        If IRs.RecordCount <= 0 Then
+        Dim oTemplateRs As SAPbobsCOM.Recordset
+        oTemplateRs = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        oTemplateRs.DoQuery(SQL)
+        If oTemplateRs.RecordCount <= 0 Then
             erMessage = "Approval Template not found"
             Return False
         End If
         Dim TemplateCodes As String = ""
-        While IRs.EoF = False
-            TemplateCodes = IIf(TemplateCodes = "", "[" + IRs.Fields.Item("TemplateCode").Value + "]", TemplateCodes + ";" + "[" + IRs.Fields.Item("TemplateCode").Value + "]")
-            IRs.MoveNext()
+        While oTemplateRs.EoF = False
+            TemplateCodes = IIf(TemplateCodes = "", "[" + oTemplateRs.Fields.Item("TemplateCode").Value + "]", TemplateCodes + ";" + "[" + oTemplateRs.Fields.Item("TemplateCode").Value + "]")
+            oTemplateRs.MoveNext()
         End While
-        IRs.MoveFirst()
+        oTemplateRs.MoveFirst()
         '''''''''''''  APPROVAL List '''''''''''''''''''''''''
         Dim gService As SAPbobsCOM.GeneralService
         Dim iGeneralData As SAPbobsCOM.GeneralData
@@ -170,9 +170,9 @@ Partial Public Class GARROLIN_PostController
         iGeneralData.SetProperty("U_CARDCODE", BPCode)
         iGeneralData.SetProperty("U_APRVSTTS", "P")
         iGeneralData.SetProperty("U_TEMPCODE", TemplateCodes)
-        iGeneralData.SetProperty("U_CURSTAGE", IRs.Fields.Item("MINSTAGE").Value)
-        iGeneralData.SetProperty("U_ORIGUID", IRs.Fields.Item("ORIGINATOR").Value)
-        iGeneralData.SetProperty("U_ORIGEMID", IRs.Fields.Item("ORIGEMP").Value)
+        iGeneralData.SetProperty("U_CURSTAGE", oTemplateRs.Fields.Item("MINSTAGE").Value)
+        iGeneralData.SetProperty("U_ORIGUID", oTemplateRs.Fields.Item("ORIGINATOR").Value)
+        iGeneralData.SetProperty("U_ORIGEMID", oTemplateRs.Fields.Item("ORIGEMP").Value)
         iGeneralData.SetProperty("U_DRFKEY", DraftKey) ''''''''''''''Draft Key Id
         iGeneralData.SetProperty("U_DRFOBJCODE", "112")  '''''''' Object Code  112-Draft
         iGeneralData.SetProperty("U_DOCENTRY", DocEntry)
@@ -187,17 +187,17 @@ Partial Public Class GARROLIN_PostController
                         INNER JOIN [@GARROLIN_MD_APRVTMP] D ON D.Code =A.Code AND D.U_ACTIVE='Y'  
                     WHERE A.U_USERID ='" & Replace(UserId, "'", "''") & "' And D.U_ObjCode='" & Replace(ObjTyp, "'", "''") & "'
                     ORDER BY D.Code,CAST(U_STAGE AS Integer) "
-        Dim jRs As SAPbobsCOM.Recordset
-        jRs = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        jRs.DoQuery(SQL)
-        While jRs.EoF = False
+        Dim oApproverRs As SAPbobsCOM.Recordset
+        oApproverRs = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        oApproverRs.DoQuery(SQL)
+        While oApproverRs.EoF = False
             iChild = iGeneralData.Child("GARROLIN_DR_APRVD").Add
-            iChild.SetProperty("U_TEMPCODE", jRs.Fields.Item("TEMPCODE").Value)
-            iChild.SetProperty("U_STAGEID", jRs.Fields.Item("U_STAGE").Value)
-            iChild.SetProperty("U_APRVUID", jRs.Fields.Item("APPPUSER").Value)
-            iChild.SetProperty("U_APRVEID", jRs.Fields.Item("APRVEMP").Value)
+            iChild.SetProperty("U_TEMPCODE", oApproverRs.Fields.Item("TEMPCODE").Value)
+            iChild.SetProperty("U_STAGEID", oApproverRs.Fields.Item("U_STAGE").Value)
+            iChild.SetProperty("U_APRVUID", oApproverRs.Fields.Item("APPPUSER").Value)
+            iChild.SetProperty("U_APRVEID", oApproverRs.Fields.Item("APRVEMP").Value)
             iChild.SetProperty("U_APRVSTTS", "P")
-            jRs.MoveNext()
+            oApproverRs.MoveNext()
         End While
         Try
             gService.Add(iGeneralData)
@@ -211,7 +211,7 @@ Partial Public Class GARROLIN_PostController
     <HttpPost>
     Public Function PostDelivery(<FromBody()> SODetials As GARROLIN_MODEL_SHOP_DELVERY_HEADER) As HttpResponseMessage
         Dim G_DI_Company As SAPbobsCOM.Company = Nothing
-        Dim CashSalesHaveBP As New Hashtable
+        Dim DeliveredOrders As New Hashtable
         Dim cmd As SqlCommand
         Try
 
@@ -228,17 +228,17 @@ Partial Public Class GARROLIN_PostController
                 Process_API(cmd, Entity)
 
                 sql_line = "SELECT SHOP FROM [@GARROLIN_TEMP_DELIVERYPOST] WHERE REFID='" & Replace(xssProtection(SODetials.RefId), "'", "''") & "' GROUP BY SHOP "
-                Dim oRecSet As SAPbobsCOM.Recordset
-                oRecSet = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                oRecSet.DoQuery(sql_line)
-                While Not oRecSet.EoF
-                    sql_line = "SELECT  T0.DOCENTRY,T0.LINENUM,T0.CARDCODE,T0.ITEMCODE,T1.QUANTITY,ISNULL(LineTotal+VatSum,0) 'TOTAL' FROM [@GARROLIN_TEMP_DELIVERYPOST] (NOLOCK) T0 INNER JOIN RDR1 (NOLOCK) T1 ON T0.DOCENTRY=T1.DocEntry And T0.Linenum=T1.LineNum WHERE REFID='" & Replace(xssProtection(SODetials.RefId), "'", "''") & "' AND  SHOP='" & Replace(CStr(oRecSet.Fields.Item("SHOP").Value), "'", "''") & "' " +
+                Dim oShopRecSet As SAPbobsCOM.Recordset
+                oShopRecSet = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                oShopRecSet.DoQuery(sql_line)
+                While Not oShopRecSet.EoF
+                    sql_line = "SELECT  T0.DOCENTRY,T0.LINENUM,T0.CARDCODE,T0.ITEMCODE,T1.QUANTITY,ISNULL(LineTotal+VatSum,0) 'TOTAL' FROM [@GARROLIN_TEMP_DELIVERYPOST] (NOLOCK) T0 INNER JOIN RDR1 (NOLOCK) T1 ON T0.DOCENTRY=T1.DocEntry And T0.Linenum=T1.LineNum WHERE REFID='" & Replace(xssProtection(SODetials.RefId), "'", "''") & "' AND  SHOP='" & Replace(CStr(oShopRecSet.Fields.Item("SHOP").Value), "'", "''") & "' " +
            "Group by  T0.DOCENTRY,T0.LINENUM,T0.CARDCODE,T0.ITEMCODE,T1.QUANTITY,ISNULL(LineTotal+VatSum,0) "
-                    Dim oRecSet1 As SAPbobsCOM.Recordset
-                    oRecSet1 = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                    oRecSet1.DoQuery(sql_line)
+                    Dim oLineRecSet As SAPbobsCOM.Recordset
+                    oLineRecSet = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                    oLineRecSet.DoQuery(sql_line)
 
-                    If oRecSet1.RecordCount > 0 Then
+                    If oLineRecSet.RecordCount > 0 Then
                         Dim oDeliveryNote As SAPbobsCOM.Documents
                         oDeliveryNote = G_DI_Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDeliveryNotes)
 
@@ -252,7 +252,7 @@ Partial Public Class GARROLIN_PostController
                         rSet.DoQuery(sql_line)
                         If rSet.RecordCount > 0 Then
                             oDeliveryNote.Series = rSet.Fields.Item("Series").Value
-                            oDeliveryNote.CardCode = oRecSet1.Fields.Item("CARDCODE").Value
+                            oDeliveryNote.CardCode = oLineRecSet.Fields.Item("CARDCODE").Value
                             oDeliveryNote.BPL_IDAssignedToInvoice = SODetials.Branch
                         Else
                             If G_DI_Company.InTransaction = True Then
@@ -264,44 +264,44 @@ Partial Public Class GARROLIN_PostController
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
 
-                        Dim rSet_Batch As DataTable
+                        Dim dtBatch As DataTable
                         Dim j As Integer = 0
                         Dim i As Integer = 0
-                        While Not oRecSet1.EoF
+                        While Not oLineRecSet.EoF
 
                             Dim cmd_Batch As New SqlCommand("GARROLIN_SP_Get_BatchDetailsFromTempTable")
                             cmd_Batch.CommandType = CommandType.StoredProcedure
                             cmd_Batch.Parameters.AddWithValue("@RefId", xssProtection(SODetials.RefId))
-                            Dim DocEn As String = oRecSet1.Fields.Item("DOCENTRY").Value
-                            cmd_Batch.Parameters.AddWithValue("@DocEntry", xssProtection(DocEn))
-                            Dim LineNum As String = oRecSet1.Fields.Item("LINENUM").Value
+                            Dim DocEntry As String = oLineRecSet.Fields.Item("DOCENTRY").Value
+                            cmd_Batch.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
+                            Dim LineNum As String = oLineRecSet.Fields.Item("LINENUM").Value
                             cmd_Batch.Parameters.AddWithValue("@LineNum", xssProtection(LineNum))
-                            Dim ItemCode As String = oRecSet1.Fields.Item("ITEMCODE").Value
+                            Dim ItemCode As String = oLineRecSet.Fields.Item("ITEMCODE").Value
                             cmd_Batch.Parameters.AddWithValue("@ItemCode", xssProtection(ItemCode))
-                            rSet_Batch = Process_API(cmd_Batch, Entity)
+                            dtBatch = Process_API(cmd_Batch, Entity)
 
                             oDeliveryNote.Lines.SetCurrentLine(i)
-                            oDeliveryNote.Lines.BaseEntry = oRecSet1.Fields.Item("DOCENTRY").Value
-                            oDeliveryNote.Lines.BaseLine = oRecSet1.Fields.Item("LINENUM").Value
+                            oDeliveryNote.Lines.BaseEntry = oLineRecSet.Fields.Item("DOCENTRY").Value
+                            oDeliveryNote.Lines.BaseLine = oLineRecSet.Fields.Item("LINENUM").Value
                             oDeliveryNote.Lines.BaseType = 17
-                            oDeliveryNote.Lines.Quantity = oRecSet1.Fields.Item("QUANTITY").Value
+                            oDeliveryNote.Lines.Quantity = oLineRecSet.Fields.Item("QUANTITY").Value
                             j = 0
-                            While rSet_Batch.Rows.Count > j
+                            While dtBatch.Rows.Count > j
                                 oDeliveryNote.Lines.BatchNumbers.SetCurrentLine(j)
-                                oDeliveryNote.Lines.BatchNumbers.ItemCode = xssProtection(oRecSet1.Fields.Item("ITEMCODE").Value)
-                                oDeliveryNote.Lines.BatchNumbers.BatchNumber = rSet_Batch.Rows(j)("BatchNo")
-                                oDeliveryNote.Lines.BatchNumbers.Quantity = rSet_Batch.Rows(j)("Quantity")
+                                oDeliveryNote.Lines.BatchNumbers.ItemCode = xssProtection(oLineRecSet.Fields.Item("ITEMCODE").Value)
+                                oDeliveryNote.Lines.BatchNumbers.BatchNumber = dtBatch.Rows(j)("BatchNo")
+                                oDeliveryNote.Lines.BatchNumbers.Quantity = dtBatch.Rows(j)("Quantity")
                                 oDeliveryNote.Lines.BatchNumbers.Add()
                                 j = j + 1
                             End While
                             Try
-                                CashSalesHaveBP.Add(xssProtection(oRecSet1.Fields.Item("DOCENTRY").Value), oRecSet1.Fields.Item("DOCENTRY").Value)
+                                DeliveredOrders.Add(xssProtection(oLineRecSet.Fields.Item("DOCENTRY").Value), oLineRecSet.Fields.Item("DOCENTRY").Value)
                             Catch ex As Exception
 
                             End Try
 
                             oDeliveryNote.Lines.Add()
-                            oRecSet1.MoveNext()
+                            oLineRecSet.MoveNext()
                             i = i + 1
                         End While
 
@@ -325,14 +325,14 @@ Partial Public Class GARROLIN_PostController
 
                     End If
 
-                    oRecSet.MoveNext()
+                    oShopRecSet.MoveNext()
                 End While
 
                 G_DI_Company.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                 G_DI_Company.Disconnect()
 
 
-                For Each oKey In CashSalesHaveBP.Keys
+                For Each oKey In DeliveredOrders.Keys
                     cmd = New SqlCommand("GARROLIN_SP_Post_UpdateORDRStatus")
                     cmd.CommandType = CommandType.StoredProcedure
                     cmd.Parameters.AddWithValue("@SODocEntry", oKey)
@@ -366,7 +366,7 @@ Partial Public Class GARROLIN_PostController
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.AddWithValue("@RefId", xssProtection(SODetials.RefId))
             DBSQL.getValueFromSP(cmd, Entity)
-            CashSalesHaveBP.Clear()
+            DeliveredOrders.Clear()
         End Try
     End Function
 End Class

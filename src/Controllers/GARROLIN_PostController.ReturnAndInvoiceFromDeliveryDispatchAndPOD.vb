@@ -117,7 +117,7 @@ Partial Public Class GARROLIN_PostController
                     oCompany.StartTransaction()
                     Dim sSqlRET As String = ""
                     For Each recRet In groupQuery
-                        Dim oRetQuery As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oReturns)
+                        Dim oReturn As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oReturns)
                         ' This finds an unlocked numbering series for returns (object 16) in the
                         ' request's branch, within a posting period whose status is N or C and
                         ' whose date range contains today. Style 112 gives yyyymmdd, so the string
@@ -132,9 +132,9 @@ Partial Public Class GARROLIN_PostController
                         rSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                         rSet.DoQuery(sSqlRET)
                         If (rSet.RecordCount > 0) Then
-                            oRetQuery.Series = rSet.Fields.Item("Series").Value
-                            oRetQuery.CardCode = xssProtection(ReturnDetails.CardCode)
-                            oRetQuery.BPL_IDAssignedToInvoice = ReturnDetails.Branch
+                            oReturn.Series = rSet.Fields.Item("Series").Value
+                            oReturn.CardCode = xssProtection(ReturnDetails.CardCode)
+                            oReturn.BPL_IDAssignedToInvoice = ReturnDetails.Branch
                         Else
                             If oCompany.InTransaction Then
                                 oCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -147,14 +147,14 @@ Partial Public Class GARROLIN_PostController
                         ' One row per delivery line: its batch rows are all added to that one line below.
                         dtSORreturnItems = dtReturnItem.Select("Status='N' And DODocEntry='" & recRet.DODocEntry & "'").GroupBy(Function(r) r("DOLineNum").ToString()).Select(Function(g) g.First()).CopyToDataTable()
                         Do While dtSORreturnItems.Rows.Count > cntr
-                            oRetQuery.Lines.BaseEntry = xssProtection(dtSORreturnItems.Rows(cntr)("DODocEntry").ToString())
-                            oRetQuery.Lines.BaseLine = xssProtection(dtSORreturnItems.Rows(cntr)("DOLineNum").ToString())
+                            oReturn.Lines.BaseEntry = xssProtection(dtSORreturnItems.Rows(cntr)("DODocEntry").ToString())
+                            oReturn.Lines.BaseLine = xssProtection(dtSORreturnItems.Rows(cntr)("DOLineNum").ToString())
                             ' BaseType 15 is the delivery object type. Each return line copies
                             ' from the delivery line given by BaseEntry and BaseLine.
-                            oRetQuery.Lines.BaseType = 15
-                            oRetQuery.Lines.Quantity = xssProtection(dtSORreturnItems.Rows(cntr)("Quantity").ToString())
-                            oRetQuery.Lines.UserFields.Fields.Item("U_REMARK").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Remark").ToString())
-                            oRetQuery.Lines.UserFields.Fields.Item("U_STATUS").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Status").ToString())
+                            oReturn.Lines.BaseType = 15
+                            oReturn.Lines.Quantity = xssProtection(dtSORreturnItems.Rows(cntr)("Quantity").ToString())
+                            oReturn.Lines.UserFields.Fields.Item("U_REMARK").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Remark").ToString())
+                            oReturn.Lines.UserFields.Fields.Item("U_STATUS").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Status").ToString())
                             Dim dtBatch As DataTable
                             dtBatch = dtReturnItem.Select("Status='N' And DODocEntry='" & dtSORreturnItems.Rows(cntr)("DODocEntry").ToString() & "' And DOLineNum='" & dtSORreturnItems.Rows(cntr)("DOLineNum").ToString() & "'").CopyToDataTable()
                             Dim cntrBatch As Integer = 0
@@ -162,23 +162,23 @@ Partial Public Class GARROLIN_PostController
                                 ' Each batch fills the current batch line. Add then appends a new
                                 ' empty line for the next batch, and Lines.Add works the same way
                                 ' for document lines.
-                                oRetQuery.Lines.BatchNumbers.SetCurrentLine(cntrBatch)
-                                oRetQuery.Lines.BatchNumbers.ItemCode = xssProtection(dtBatch.Rows(cntrBatch)("ItemCode").ToString())
-                                oRetQuery.Lines.BatchNumbers.BatchNumber = xssProtection(dtBatch.Rows(cntrBatch)("BatchNo").ToString())
-                                oRetQuery.Lines.BatchNumbers.Quantity = xssProtection(dtBatch.Rows(cntrBatch)("BatchQuantity").ToString())
-                                oRetQuery.Lines.BatchNumbers.Add()
+                                oReturn.Lines.BatchNumbers.SetCurrentLine(cntrBatch)
+                                oReturn.Lines.BatchNumbers.ItemCode = xssProtection(dtBatch.Rows(cntrBatch)("ItemCode").ToString())
+                                oReturn.Lines.BatchNumbers.BatchNumber = xssProtection(dtBatch.Rows(cntrBatch)("BatchNo").ToString())
+                                oReturn.Lines.BatchNumbers.Quantity = xssProtection(dtBatch.Rows(cntrBatch)("BatchQuantity").ToString())
+                                oReturn.Lines.BatchNumbers.Add()
                                 cntrBatch = cntrBatch + 1
                             Loop
 
-                            oRetQuery.Lines.Add()
+                            oReturn.Lines.Add()
                             cntr = cntr + 1
                         Loop
 
                         Dim lRetCode As Integer
-                        lRetCode = oRetQuery.Add()
+                        lRetCode = oReturn.Add()
                         ' The document object is released before the result is checked. The error
                         ' details come from oCompany, which is still connected.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRetQuery)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oReturn)
                         If (lRetCode <> 0) Then
                             Dim nErrCode As Integer
                             Dim errMsg As String = oCompany.GetLastErrorDescription
@@ -309,12 +309,12 @@ Partial Public Class GARROLIN_PostController
                     Dim cntrLine As Integer = 0
                     ' The card code is read from the first row of this item's own delivery details, and
                     ' only lines for that card code go on this invoice.
-                    Dim aRows_ = dtDODetails.Select("CardCode='" & dtDODetails.Rows(0)("CardCode").ToString().Trim() & "'")
-                    Do While aRows_.Length > cntrLine
-                        oInvoice.Lines.BaseEntry = xssProtection(aRows_(cntrLine)("DODocEntry"))
-                        oInvoice.Lines.BaseLine = xssProtection(aRows_(cntrLine)("DOLineNum"))
+                    Dim aRows = dtDODetails.Select("CardCode='" & dtDODetails.Rows(0)("CardCode").ToString().Trim() & "'")
+                    Do While aRows.Length > cntrLine
+                        oInvoice.Lines.BaseEntry = xssProtection(aRows(cntrLine)("DODocEntry"))
+                        oInvoice.Lines.BaseLine = xssProtection(aRows(cntrLine)("DOLineNum"))
                         oInvoice.Lines.BaseType = 15
-                        oInvoice.Lines.Quantity = xssProtection(aRows_(cntrLine)("Quantity"))
+                        oInvoice.Lines.Quantity = xssProtection(aRows(cntrLine)("Quantity"))
                         oInvoice.Lines.Add()
                         cntrLine = cntrLine + 1
                         Try
@@ -344,19 +344,19 @@ Partial Public Class GARROLIN_PostController
 
                     ' GetNewObjectType and GetNewObjectKey refer to the invoice just added. They
                     ' are used to look up its DocNum for the reply.
-                    Dim oInv = oCompany.GetNewObjectType.TrimEnd()
+                    Dim DocType = oCompany.GetNewObjectType.TrimEnd()
                     Dim oDocKey = oCompany.GetNewObjectKey().Trim()
 
                     sqlCmdLoc = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
                     sqlCmdLoc.CommandType = CommandType.StoredProcedure
-                    sqlCmdLoc.Parameters.AddWithValue("@ObjType", xssProtection(oInv))
+                    sqlCmdLoc.Parameters.AddWithValue("@ObjType", xssProtection(DocType))
                     sqlCmdLoc.Parameters.AddWithValue("@DocEntry", xssProtection(oDocKey))
-                    Dim GetDocNumber As DataTable = DBSQL.getValueFromSP(sqlCmdLoc, Entity)
+                    Dim dtDocNumber As DataTable = DBSQL.getValueFromSP(sqlCmdLoc, Entity)
 
-                    If (GetDocNumber.Rows.Count > 0) Then
+                    If (dtDocNumber.Rows.Count > 0) Then
                         ' The list always starts with a comma. For example, two invoices 101 and
                         ' 102 give ",101,102" in the message.
-                        sCreatedDocList = sCreatedDocList + "," + GetDocNumber.Rows(0)("DocNum")
+                        sCreatedDocList = sCreatedDocList + "," + dtDocNumber.Rows(0)("DocNum")
                     End If
 
                 Next

@@ -40,43 +40,43 @@ Namespace Controllers
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
 
-                    Dim oSQ As Documents = Company.GetBusinessObject(BoObjectTypes.oOrders)
-                    oSQ.DocObjectCode = BoObjectTypes.oOrders
+                    Dim oOrder As Documents = Company.GetBusinessObject(BoObjectTypes.oOrders)
+                    oOrder.DocObjectCode = BoObjectTypes.oOrders
 
-                    oSQ.CardCode = OrderDetails.CardCode
+                    oOrder.CardCode = OrderDetails.CardCode
                     If OrderDetails.SalesExecutive.Trim() <> "" Then
-                        oSQ.SalesPersonCode = OrderDetails.SalesExecutive
+                        oOrder.SalesPersonCode = OrderDetails.SalesExecutive
                     End If
 
-                    oSQ.BPL_IDAssignedToInvoice = OrderDetails.Branch
-                    oSQ.Series = Convert.ToInt16(OrderDetails.DocumentSeries)
-                    oSQ.DocDate = New DateTime(Mid(docDate, 1, 4), Mid(docDate, 5, 2), Mid(docDate, 7, 2))
-                    oSQ.DocDueDate = New DateTime(Mid(docDueDate, 1, 4), Mid(docDueDate, 5, 2), Mid(docDueDate, 7, 2))
-                    oSQ.DocCurrency = OrderDetails.Currency
-                    oSQ.NumAtCard = xssProtection(OrderDetails.ReferenceNo)
-                    oSQ.UserFields.Fields.Item("U_ORD_CRTD").Value = "Y"
+                    oOrder.BPL_IDAssignedToInvoice = OrderDetails.Branch
+                    oOrder.Series = Convert.ToInt16(OrderDetails.DocumentSeries)
+                    oOrder.DocDate = New DateTime(Mid(docDate, 1, 4), Mid(docDate, 5, 2), Mid(docDate, 7, 2))
+                    oOrder.DocDueDate = New DateTime(Mid(docDueDate, 1, 4), Mid(docDueDate, 5, 2), Mid(docDueDate, 7, 2))
+                    oOrder.DocCurrency = OrderDetails.Currency
+                    oOrder.NumAtCard = xssProtection(OrderDetails.ReferenceNo)
+                    oOrder.UserFields.Fields.Item("U_ORD_CRTD").Value = "Y"
 
                     If OrderDetails.ContactPerson.Trim() <> "" Then
-                        oSQ.ContactPersonCode = xssProtection(OrderDetails.ContactPerson)
+                        oOrder.ContactPersonCode = xssProtection(OrderDetails.ContactPerson)
                     End If
 
                     If OrderDetails.PaymentTerm.Trim() <> "" Then
-                        oSQ.GroupNumber = xssProtection(OrderDetails.PaymentTerm)
+                        oOrder.GroupNumber = xssProtection(OrderDetails.PaymentTerm)
                     End If
 
                     If OrderDetails.ShipToAddress.Trim() <> "" Then
-                        oSQ.ShipToCode = xssProtection(OrderDetails.ShipToAddress)
+                        oOrder.ShipToCode = xssProtection(OrderDetails.ShipToAddress)
                     End If
 
                     If OrderDetails.BillToAddress.Trim() <> "" Then
-                        oSQ.PayToCode = xssProtection(OrderDetails.BillToAddress)
+                        oOrder.PayToCode = xssProtection(OrderDetails.BillToAddress)
                     End If
 
                     If OrderDetails.ShippingType.Trim() <> "" Then
-                        oSQ.TransportationCode = xssProtection(OrderDetails.ShippingType)
+                        oOrder.TransportationCode = xssProtection(OrderDetails.ShippingType)
                     End If
 
-                    oSQ.Comments = xssProtection(OrderDetails.Remarks)
+                    oOrder.Comments = xssProtection(OrderDetails.Remarks)
 
                     For Each item As GARROLIN_MODEL_SALESORDER_ITEMS_RALLEVIO In OrderDetails.Items
                         Dim cmd As SqlCommand = New SqlCommand("GARROLIN_SP_Get_AvailableQty")
@@ -87,7 +87,7 @@ Namespace Controllers
                         Dim dt As DataTable = DBSQL.getValueFromSP(cmd, Entity)
 
                         If dt.Rows.Count > 0 Then
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oOrder)
                             Company.Disconnect()
                             dtError = getErrorTable("-2222", dt.Rows(0).Item("RetMessage"))
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -95,15 +95,15 @@ Namespace Controllers
                     Next
 
                     For Each item As GARROLIN_MODEL_SALESORDER_ITEMS_RALLEVIO In OrderDetails.Items
-                        oSQ.Lines.ItemCode = xssProtection(item.ItemCode)
-                        oSQ.Lines.WarehouseCode = item.Warehouse
-                        oSQ.Lines.Quantity = xssProtection(item.Quantity)
-                        oSQ.Lines.TaxCode = xssProtection(item.TaxCode)
-                        oSQ.Lines.TaxTotal = xssProtection(item.TaxAmount)
-                        oSQ.Lines.DiscountPercent = xssProtection(item.DiscountPercent)
-                        oSQ.Lines.LineTotal = xssProtection(item.Amount)
-                        oSQ.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(item.Scheme)
-                        oSQ.Lines.Add()
+                        oOrder.Lines.ItemCode = xssProtection(item.ItemCode)
+                        oOrder.Lines.WarehouseCode = item.Warehouse
+                        oOrder.Lines.Quantity = xssProtection(item.Quantity)
+                        oOrder.Lines.TaxCode = xssProtection(item.TaxCode)
+                        oOrder.Lines.TaxTotal = xssProtection(item.TaxAmount)
+                        oOrder.Lines.DiscountPercent = xssProtection(item.DiscountPercent)
+                        oOrder.Lines.LineTotal = xssProtection(item.Amount)
+                        oOrder.Lines.UserFields.Fields.Item("U_SCHEME").Value = xssProtection(item.Scheme)
+                        oOrder.Lines.Add()
                     Next
 
 
@@ -122,56 +122,56 @@ Namespace Controllers
                             oAttachments.Lines.Add()
                         Next
                         If attAdd Then
-                            Dim abslEntry As Integer = oAttachments.Add()
-                            Dim atcabsEntry As String = ""
-                            If abslEntry <> 0 Then
+                            Dim attachRetCode As Integer = oAttachments.Add()
+                            Dim attachEntry As String = ""
+                            If attachRetCode <> 0 Then
                                 Dim ErrMsg As String = Company.GetLastErrorDescription()
-                                Company.GetLastError(abslEntry, ErrMsg)
+                                Company.GetLastError(attachRetCode, ErrMsg)
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oAttachments)
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oOrder)
                                 Company.Disconnect()
                                 dtError = getErrorTable("-2222", ErrMsg)
                                 Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                             Else
-                                atcabsEntry = Company.GetNewObjectKey().Split(ControlChars.Tab)(0)
+                                attachEntry = Company.GetNewObjectKey().Split(ControlChars.Tab)(0)
                             End If
-                            If atcabsEntry <> "" Then
-                                oSQ.AttachmentEntry = atcabsEntry
+                            If attachEntry <> "" Then
+                                oOrder.AttachmentEntry = attachEntry
                             End If
                         End If
                     End If
 
-                    Dim RetCode As Integer = oSQ.Add()
+                    Dim RetCode As Integer = oOrder.Add()
                     If RetCode <> 0 Then
                         Dim ErrMsg As String = Company.GetLastErrorDescription()
                         Company.GetLastError(RetCode, ErrMsg)
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oOrder)
                         Company.Disconnect()
                         dtError = getErrorTable("-2222", ErrMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     Else
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oSQ)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oOrder)
                         Dim objtype As String = Company.GetNewObjectType().TrimEnd()
 
                         Dim DocEntry As String = Company.GetNewObjectKey().Trim()
                         Dim RetMessage As String = ""
-                        Dim cm3 As SqlCommand = New SqlCommand("GARROLIN_SP_Post_Sales_Order_SaveCartBatchItem")
-                        cm3.CommandType = CommandType.StoredProcedure
-                        cm3.Parameters.AddWithValue("@SODocEntry", xssProtection(DocEntry))
-                        cm3.Parameters.AddWithValue("@XML_Object", GetXML(OrderDetails.Items))
-                        Process_API(cm3, Entity)
+                        Dim cmdBatch As SqlCommand = New SqlCommand("GARROLIN_SP_Post_Sales_Order_SaveCartBatchItem")
+                        cmdBatch.CommandType = CommandType.StoredProcedure
+                        cmdBatch.Parameters.AddWithValue("@SODocEntry", xssProtection(DocEntry))
+                        cmdBatch.Parameters.AddWithValue("@XML_Object", GetXML(OrderDetails.Items))
+                        Process_API(cmdBatch, Entity)
                         If DeleteItemDetails(OrderDetails.RefId, RetMessage) = False Then
                             Company.Disconnect()
                             dtError = getErrorTable("-2222", RetMessage)
                             Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                         End If
 
-                        Dim cm4 As SqlCommand = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
-                        cm4.CommandType = CommandType.StoredProcedure
-                        cm4.Parameters.AddWithValue("@ObjType", xssProtection(objtype))
-                        cm4.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
-                        Dim dt As DataTable = DBSQL.getValueFromSP(cm4, Entity)
+                        Dim cmdDocNum As SqlCommand = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
+                        cmdDocNum.CommandType = CommandType.StoredProcedure
+                        cmdDocNum.Parameters.AddWithValue("@ObjType", xssProtection(objtype))
+                        cmdDocNum.Parameters.AddWithValue("@DocEntry", xssProtection(DocEntry))
+                        Dim dt As DataTable = DBSQL.getValueFromSP(cmdDocNum, Entity)
 
                         Dim DocNum As String = ""
                         If dt.Rows.Count > 0 Then

@@ -363,15 +363,15 @@ Partial Public Class GARROLIN_PostController
                     dtError = Mod_Main.getErrorTable("-2222", deleteError)
                     Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                 End If
-                Dim cmdd As SqlCommand
-                cmdd = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
-                cmdd.CommandType = CommandType.StoredProcedure
-                cmdd.Parameters.AddWithValue("@ObjType", xssProtection(LatestObjTyp))
-                cmdd.Parameters.AddWithValue("@DocEntry", xssProtection(LatestDocEntry))
-                Dim oDTIV As DataTable = DBSQL.getValueFromSP(cmdd, Entity)
+                Dim cmdDocNum As SqlCommand
+                cmdDocNum = New SqlCommand("GARROLIN_SP_GetDocumentNumberByDocEntry")
+                cmdDocNum.CommandType = CommandType.StoredProcedure
+                cmdDocNum.Parameters.AddWithValue("@ObjType", xssProtection(LatestObjTyp))
+                cmdDocNum.Parameters.AddWithValue("@DocEntry", xssProtection(LatestDocEntry))
+                Dim dtDocNum As DataTable = DBSQL.getValueFromSP(cmdDocNum, Entity)
                 Dim DocNO As String = ""
-                If oDTIV.Rows.Count > 0 Then
-                    DocNO = oDTIV.Rows(0)("DocNum")
+                If dtDocNum.Rows.Count > 0 Then
+                    DocNO = dtDocNum.Rows(0)("DocNum")
                 End If
 
                 G_DI_Company.Disconnect()
