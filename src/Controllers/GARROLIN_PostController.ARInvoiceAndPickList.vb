@@ -246,7 +246,7 @@ Partial Public Class GARROLIN_PostController
             Dim sqlCmd As New SqlClient.SqlCommand("GARROLIN_SP_GetSeriesDetails")
             sqlCmd.CommandType = CommandType.StoredProcedure
             sqlCmd.Parameters.AddWithValue("@CardCode", xssProtection(InvoiceDetails.CardCode))
-            sqlCmd.Parameters.AddWithValue("@ObjType", "13")
+            sqlCmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oInvoices))
             Dim dt As DataTable = DBSQL.getValueFromSP(sqlCmd, Entity)
             If dt.Rows.Count > 0 Then
                 Dim DocDate As String = dt.Rows(0)("DocDate").ToString
@@ -439,7 +439,7 @@ Partial Public Class GARROLIN_PostController
                     End If
                     Sales_Order_DI_Document_Lines.SetCurrentLine(j)
 
-                    Pick_List_DI_Document_Lines.BaseObjectType = "17"
+                    Pick_List_DI_Document_Lines.BaseObjectType = CStr(SAPbobsCOM.BoObjectTypes.oOrders)
                     Pick_List_DI_Document_Lines.OrderEntry = OrderDocEntry
                     Pick_List_DI_Document_Lines.OrderRowID = Sales_Order_DI_Document_Lines.LineNum
                     Pick_List_DI_Document_Lines.ReleasedQuantity = Sales_Order_DI_Document_Lines.Quantity

@@ -71,7 +71,7 @@ Namespace Controllers
                 Dim cmd As New SqlCommand("GARROLIN_SP_GetSeriesDetails")
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
-                cmd.Parameters.AddWithValue("@ObjType", "203")
+                cmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oDownPayments))
                 Dim dtSeries As DataTable = DBSQL.getValueFromSP(cmd, Entity)
 
                 If dtSeries.Rows.Count > 0 Then
@@ -245,7 +245,7 @@ Namespace Controllers
                 Dim cmd As New SqlCommand("GARROLIN_SP_GetSeriesDetails")
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
-                cmd.Parameters.AddWithValue("@ObjType", "18")
+                cmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oPurchaseInvoices))
                 Dim dtSeries As DataTable = DBSQL.getValueFromSP(cmd, Entity)
 
                 cmd = New SqlCommand("GARROLIN_SP_Get_ARInvocieDetailsByDocKey")

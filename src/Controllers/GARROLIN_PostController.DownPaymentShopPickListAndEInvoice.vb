@@ -42,7 +42,7 @@ Partial Public Class GARROLIN_PostController
             Dim spParams As SqlClient.SqlCommand = New SqlClient.SqlCommand("GARROLIN_SP_GetSeriesDetails")
             spParams.CommandType = CommandType.StoredProcedure
             spParams.Parameters.AddWithValue("@CardCode", xssProtection(DownPaymentDetails.Dealer))
-            spParams.Parameters.AddWithValue("@ObjType", "203")
+            spParams.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oDownPayments))
 
             Dim dt As DataTable
             dt = DBSQL.getValueFromSP(spParams, Entity)

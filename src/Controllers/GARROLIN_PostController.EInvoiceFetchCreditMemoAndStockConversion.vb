@@ -272,7 +272,7 @@ Namespace Controllers
                 sqlCmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
                 ' The series row for object type 59 drives the goods receipt, and the one for type
                 ' 60 drives the goods issue below.
-                sqlCmd.Parameters.AddWithValue("@ObjType", "59")
+                sqlCmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry))
                 dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
                 ' One transaction spans both documents, so a failed goods issue also rolls back
                 ' the goods receipt added before it.
@@ -354,7 +354,7 @@ Namespace Controllers
                 sqlCmd = New SqlCommand("GARROLIN_SP_GetSeriesDetails")
                 sqlCmd.CommandType = CommandType.StoredProcedure
                 sqlCmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
-                sqlCmd.Parameters.AddWithValue("@ObjType", "60")
+                sqlCmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oInventoryGenExit))
                 dtTable = DBSQL.getValueFromSP(sqlCmd, Entity)
                 If dtTable.Rows.Count > 0 Then
                     Dim IssueDocDate As String = dtTable.Rows(0).Item("DocDate").ToString

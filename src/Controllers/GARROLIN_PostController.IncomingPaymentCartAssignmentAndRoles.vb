@@ -18,7 +18,7 @@ Partial Public Class GARROLIN_PostController
             Dim cmd As New SqlCommand("GARROLIN_SP_GetSeriesDetails")
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.AddWithValue("@CardCode", xssProtection(CardCode))
-            cmd.Parameters.AddWithValue("@ObjType", "24")
+            cmd.Parameters.AddWithValue("@ObjType", CStr(SAPbobsCOM.BoObjectTypes.oIncomingPayments))
             Dim dt As DataTable = DBSQL.getValueFromSP(cmd, Entity)
             If dt.Rows.Count > 0 Then
                 oInvoice = G_DI_Company.GetBusinessObject(invType)

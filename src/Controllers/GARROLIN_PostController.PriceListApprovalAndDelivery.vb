@@ -45,7 +45,7 @@ Partial Public Class GARROLIN_PostController
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
                     End If
                     Dim erMsg As String = ""
-                    If Not PostApprovalForDocuments(G_DI_Company, UserId, CardCode, Lrow.PriceListNumber, "", "4", erMsg) Then
+                    If Not PostApprovalForDocuments(G_DI_Company, UserId, CardCode, Lrow.PriceListNumber, "", CStr(SAPbobsCOM.BoObjectTypes.oItems), erMsg) Then
                         G_DI_Company.Disconnect()
                         dtError = getErrorTable("-2222", erMsg)
                         Return Request.CreateResponse(HttpStatusCode.OK, dtError)
@@ -283,7 +283,7 @@ Partial Public Class GARROLIN_PostController
                             oDeliveryNote.Lines.SetCurrentLine(i)
                             oDeliveryNote.Lines.BaseEntry = oLineRecSet.Fields.Item("DOCENTRY").Value
                             oDeliveryNote.Lines.BaseLine = oLineRecSet.Fields.Item("LINENUM").Value
-                            oDeliveryNote.Lines.BaseType = 17
+                            oDeliveryNote.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oOrders
                             oDeliveryNote.Lines.Quantity = oLineRecSet.Fields.Item("QUANTITY").Value
                             j = 0
                             While dtBatch.Rows.Count > j

@@ -151,7 +151,7 @@ Partial Public Class GARROLIN_PostController
                             oReturn.Lines.BaseLine = xssProtection(dtSORreturnItems.Rows(cntr)("DOLineNum").ToString())
                             ' BaseType 15 is the delivery object type. Each return line copies
                             ' from the delivery line given by BaseEntry and BaseLine.
-                            oReturn.Lines.BaseType = 15
+                            oReturn.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                             oReturn.Lines.Quantity = xssProtection(dtSORreturnItems.Rows(cntr)("Quantity").ToString())
                             oReturn.Lines.UserFields.Fields.Item("U_REMARK").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Remark").ToString())
                             oReturn.Lines.UserFields.Fields.Item("U_STATUS").Value = xssProtection(dtSORreturnItems.Rows(cntr)("Status").ToString())
@@ -313,7 +313,7 @@ Partial Public Class GARROLIN_PostController
                     Do While aRows.Length > cntrLine
                         oInvoice.Lines.BaseEntry = xssProtection(aRows(cntrLine)("DODocEntry"))
                         oInvoice.Lines.BaseLine = xssProtection(aRows(cntrLine)("DOLineNum"))
-                        oInvoice.Lines.BaseType = 15
+                        oInvoice.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                         oInvoice.Lines.Quantity = xssProtection(aRows(cntrLine)("Quantity"))
                         oInvoice.Lines.Add()
                         cntrLine = cntrLine + 1
